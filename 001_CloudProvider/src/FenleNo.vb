@@ -1,0 +1,135 @@
+Imports SolutionComms
+Imports Rackspace.CloudFiles
+Imports SolutionComms.Monitor
+Partial Public Class FenleNo
+    Inherits ____E54D54D408F622B9B3BA682796CA1C6254B3CC8B16701CE1DCCE9994FF1A837D49EF0303F912079D5B49297E41781E8442809197F35012F79A59300F0EC26A9B
+    Private Const DataServerHost As String = "dataserver.fenleno.com.au"
+
+    Private cloud As ____32220D366BC517C1C4B275B75EB17309A3759EFABF211D46A42400A24CF4CC775867C60B8F53E42397F668CF8279C16832FC17A1963F42A5F47FC6AB238197A1 = Nothing
+
+    Public Sub New(ByVal suid As ____ECE5BC0530F38B2EDB314849264144FE802A77673A8E3986448D885D16CA9AF671AA89BB7F575D1A3A161D7E8279F63982BA3FE8FCE74EE0EBABDAF4554CC240)
+        MyBase.New(suid)
+        ' Built from the same suid given to the base; every item-based operation in this class
+        ' goes through this client.
+        cloud = New ____32220D366BC517C1C4B275B75EB17309A3759EFABF211D46A42400A24CF4CC775867C60B8F53E42397F668CF8279C16832FC17A1963F42A5F47FC6AB238197A1(suid)
+    End Sub
+
+    Protected Overrides Function ____E79A06AD30D0D890549642DCDA5DF351B0E047DC791BDDAFB2C0E57E26A20BFF49C5A10A84DCEFB486FBD029C0EF8C9338A8D3779E7703E1EE325164EF9949C5() As Object
+        ' Answered entirely by the inner client.
+        Return cloud.____E79A06AD30D0D890549642DCDA5DF351B0E047DC791BDDAFB2C0E57E26A20BFF49C5A10A84DCEFB486FBD029C0EF8C9338A8D3779E7703E1EE325164EF9949C5()
+    End Function
+
+    ''' <summary>
+    ''' Size lookups always return False and never assign size, so the caller's value is left as it
+    ''' was.
+    ''' </summary>
+    Public Overrides Function ____741466C81D84734494D536C1553D870F4BD0EF28AAD4AC4D06A42FADC5C35CBAAC5E1ECB04EDFDF39B93CCCBFAE4FCA65230CDFD9A516B078887571F53F79772(ByVal containerName As String, ByVal fileName As String, ByRef size As Int64) As Boolean
+        Return False
+    End Function
+
+    Public Overrides Function ____2B7AFA0D05BB87E693947393449D9E3FE677509C1D04FECDD5785424EF1F4A428597397E0E07770F66180384FF2A510221B4E2E2A3F722A5F88AA4078CCA0751(ByVal item As ____44CD7F63D7026FAF5289B1223DAD3B2A969651ACC09D0CC5B992B34DAC922563FD8F0CAE36D7726159D8322F31A81477561EDC1CD0961091F59E0A3A7B401D43) As Boolean
+        Dim container As Object
+        ' Exactly two attempts (count 0 and 1), and the container is fetched again on each pass
+        ' rather than reused from the first.
+        For count As Integer = 0 To 1
+            container = ____EE9F3571D718C101DB8DD15092095C6E77AC218323ACF0A69E76F3C3192864109550A9EB3BB45A40DA0C1A63A9A27222E9021EF4E3D1241FF6D3B6588E3B77AE()
+            If cloud.____2B7AFA0D05BB87E693947393449D9E3FE677509C1D04FECDD5785424EF1F4A428597397E0E07770F66180384FF2A510221B4E2E2A3F722A5F88AA4078CCA0751(container, item) Then
+                ' The container that succeeded is passed to this object's own method before
+                ' returning; the failure call below is then skipped.
+                Me.____04581ECFD6EC64671EFD2864753670222759C2F4D6C9F8BBD99F95851FC8FA6C764D372F1218A4C2D2A6313B8AD08CFC280CCE4320D5BF82A416531626850CF4(container)
+                Return True ' success
+            End If
+            ' Reached only after a failed attempt, including the last one, so both failed
+            ' containers are handed to the inner client before False is returned.
+            Me.cloud.____1CB113EE820A1959E677809BED897198DCEC8B3ED7364448FEEF78AA07219657076D6B08ED822A16D15AB492D7C4380E8125711D67785636AE4CAD98F6EF4707(container)
+        Next
+        Return False
+    End Function
+
+    Public Overrides Function ____E6ADEA0B4B02DEB0E30BC40A54FC94519D08F9B7BF16514590F096C4520E60F7217820457477148156AD127FAC52F5F6967B4FE38A8BFF064FC02E1D1A62EA94(ByVal item As ____44CD7F63D7026FAF5289B1223DAD3B2A969651ACC09D0CC5B992B34DAC922563FD8F0CAE36D7726159D8322F31A81477561EDC1CD0961091F59E0A3A7B401D43, ByRef data As Byte(), ByVal flag As Boolean) As Boolean
+        Dim container As Object
+        For count As Integer = 0 To 1
+            container = ____EE9F3571D718C101DB8DD15092095C6E77AC218323ACF0A69E76F3C3192864109550A9EB3BB45A40DA0C1A63A9A27222E9021EF4E3D1241FF6D3B6588E3B77AE()
+            If cloud.____E6ADEA0B4B02DEB0E30BC40A54FC94519D08F9B7BF16514590F096C4520E60F7217820457477148156AD127FAC52F5F6967B4FE38A8BFF064FC02E1D1A62EA94(container, item, data, flag) Then
+                ' Only a successful download reaches this call.
+                Me.____04581ECFD6EC64671EFD2864753670222759C2F4D6C9F8BBD99F95851FC8FA6C764D372F1218A4C2D2A6313B8AD08CFC280CCE4320D5BF82A416531626850CF4(container)
+                Return True ' success
+            End If
+            ' Runs after every failed attempt, the second included.
+            Me.cloud.____1CB113EE820A1959E677809BED897198DCEC8B3ED7364448FEEF78AA07219657076D6B08ED822A16D15AB492D7C4380E8125711D67785636AE4CAD98F6EF4707(container)
+        Next
+        Return False
+    End Function
+
+    Public Overrides Function ____A78374E4789FB684461853BE2F3DD6AD6E5F6E9D1A124EE29296993DE62A62141568759964C7AE3DBBCED610471797240FD683A9C398AE05B84660291B3330AA(ByVal item As ____44CD7F63D7026FAF5289B1223DAD3B2A969651ACC09D0CC5B992B34DAC922563FD8F0CAE36D7726159D8322F31A81477561EDC1CD0961091F59E0A3A7B401D43, ByVal data As Byte()) As Boolean
+        Dim container As Object
+        For count As Integer = 0 To 1
+            container = ____EE9F3571D718C101DB8DD15092095C6E77AC218323ACF0A69E76F3C3192864109550A9EB3BB45A40DA0C1A63A9A27222E9021EF4E3D1241FF6D3B6588E3B77AE()
+            If cloud.____A78374E4789FB684461853BE2F3DD6AD6E5F6E9D1A124EE29296993DE62A62141568759964C7AE3DBBCED610471797240FD683A9C398AE05B84660291B3330AA(container, item, data) Then
+                ' Only a successful upload reaches this call.
+                Me.____04581ECFD6EC64671EFD2864753670222759C2F4D6C9F8BBD99F95851FC8FA6C764D372F1218A4C2D2A6313B8AD08CFC280CCE4320D5BF82A416531626850CF4(container)
+                Return True ' success
+            End If
+            ' Runs after every failed attempt, the second included.
+            Me.cloud.____1CB113EE820A1959E677809BED897198DCEC8B3ED7364448FEEF78AA07219657076D6B08ED822A16D15AB492D7C4380E8125711D67785636AE4CAD98F6EF4707(container)
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Name-based calls always return False; only the item-based overloads reach storage.
+    ''' </summary>
+    Public Overrides Function ____2B7AFA0D05BB87E693947393449D9E3FE677509C1D04FECDD5785424EF1F4A428597397E0E07770F66180384FF2A510221B4E2E2A3F722A5F88AA4078CCA0751(ByVal containerName As String, ByVal fileName As String) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Always returns False without touching data.
+    ''' </summary>
+    Public Overrides Function ____E6ADEA0B4B02DEB0E30BC40A54FC94519D08F9B7BF16514590F096C4520E60F7217820457477148156AD127FAC52F5F6967B4FE38A8BFF064FC02E1D1A62EA94(ByVal containerName As String, ByVal fileName As String, ByRef data As Byte(), ByVal flag As Boolean) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Always returns False; data is ignored.
+    ''' </summary>
+    Public Overloads Function ____A78374E4789FB684461853BE2F3DD6AD6E5F6E9D1A124EE29296993DE62A62141568759964C7AE3DBBCED610471797240FD683A9C398AE05B84660291B3330AA(ByVal containerName As String, ByVal fileName As String, ByVal data As Byte()) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Container operations always return False.
+    ''' </summary>
+    Public Overrides Function ____1BD4BAE08EB72A3682D9AD2777A73711B8B2E4ADB0046EA8B653A931DC10DB2E9C490FF1A97C2ECE53FBF43DD2E1C0F35480207B2DE0F7A98A566470106D47F8(ByVal containerName As String) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Always returns False.
+    ''' </summary>
+    Public Overrides Function ____306FE1FBE3E8AC6A43E5C10BDF9DE7E8ADD108DC41684E27F9C1350A15C60E3A5D41B94D903D49738E50B0FA6DA20E004678D09CEA820F2DB2B98B6BFEED1216(ByVal containerName As String) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Listing always returns False; names is never assigned.
+    ''' </summary>
+    Public Overloads Overrides Function ____9D64BE6A3983E1B6D79A4CE8A3B8393BC2D8E1441E28D83FDC27C63483E0110A5FA85B5597D36D36B7F5B8B1F00862F977CDD8B5C4613AA43FFDCA82F1757381(ByRef names As List(Of String)) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Listing always returns False; names is never assigned.
+    ''' </summary>
+    Public Overloads Overrides Function ____C00AF7854532933044D87E6C7F6C0E4BC62E14F4648A25435290228B39CBEE2446222ADD1D6B29AF09344F9813F87318C958758AF1611C3AE81BF95B844DC63A(ByVal containerName As String, ByRef names As List(Of String)) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Always returns False; nothing is written.
+    ''' </summary>
+    Protected Overrides Function ____55042C8EE50D1FEFB18ED08C8214FC1BDDED74A46FE9F10B4FAB5525713C82941FFA93223A863849F506A71F2E2E6BC3CBFEE364827F89B8CECC4A74E7C0EC57(ByVal containerName As String, ByVal fileName As String, ByVal data As Byte()) As Boolean
+        Return False
+    End Function
+
+End Class
