@@ -8,7 +8,7 @@ Public Class FileSystemProvider
 
     Private _strFileSystemRoot As String = ""
 
-    Public Sub New(ByVal _helper As Common.Helper, ByVal cloudSettings As Hashtable)
+    Public Sub New(ByVal _helper As Common.Logger, ByVal cloudSettings As Hashtable)
         MyBase.New(_helper, cloudSettings)
 
         ' If the setting lookup throws, the root stays empty.
@@ -16,7 +16,7 @@ Public Class FileSystemProvider
             _strFileSystemRoot = Me.GetSetting(Encoding.ASCII.GetString(New Byte() {67, 76, 79, 85, 68, 95, 87, 73, 78, 68, 79, 87, 83, 95, 83, 72, 65, 82, 69}))
             ' Root must end in a backslash because object paths are built by plain concatenation;
             ' an empty root stays empty and means the current directory.
-            If Not Common.Utilities.IsEmpty(_strFileSystemRoot) AndAlso ( _
+            If Not Common.Utility.IsEmpty(_strFileSystemRoot) AndAlso ( _
                     _strFileSystemRoot(_strFileSystemRoot.Length - 1) <> "\") Then
                 _strFileSystemRoot += "\"
             End If
@@ -30,7 +30,7 @@ Public Class FileSystemProvider
     End Function
 
     Private Function ResolveObjectPath(ByVal objName As String) As String
-        Dim basePath As String = Path.GetFullPath(If(Common.Utilities.IsEmpty(_strFileSystemRoot), ".", _strFileSystemRoot))
+        Dim basePath As String = Path.GetFullPath(If(Common.Utility.IsEmpty(_strFileSystemRoot), ".", _strFileSystemRoot))
         ' Appending the separator stops a sibling folder that shares the root's name prefix from
         ' passing the check.
         If Not basePath.EndsWith(Path.DirectorySeparatorChar.ToString()) Then

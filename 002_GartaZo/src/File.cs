@@ -159,8 +159,8 @@ namespace GartaZo
                 paramList.Add(new APIParam("tag", tag));
             }
 
-            // Sends the DELETE_ALL_TAGS command with the chosen tags attached.
-            Transport.ExecuteCommand(APICommands.DELETE_ALL_TAGS, paramList.ToArray(), accountLogin, hProxy);
+            // Sends the DELETE_TAGS command with the chosen tags attached.
+            Transport.ExecuteCommand(APICommands.DELETE_TAGS, paramList.ToArray(), accountLogin, hProxy);
         }
 
         public MetadataInfo[] GetMetadata()

@@ -102,6 +102,11 @@ namespace GartaZo
                 //***Set Up Web Request
                 HttpWebRequest webRequest = (HttpWebRequest)WebRequest.Create(uri.ToString());
                 webRequest.Method = "POST";
+                // The caller's proxy, where one is given; otherwise the default proxy stays.
+                if (hProxy != null)
+                {
+                    webRequest.Proxy = hProxy;
+                }
                 webRequest.ContentType = "application/x-www-form-urlencoded";
                 // The length must be the byte count after UTF-8 encoding, not the string length,
                 // or multi-byte characters would cut off the body.

@@ -65,22 +65,22 @@ Public Class Service1
     ''' constructor threw and the service failed to start.
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
-        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Info.Version() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 97, 114, 116, 105, 110, 103, 46, 46, 46}))
+        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Utility.GetVersion() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 97, 114, 116, 105, 110, 103, 46, 46, 46}))
 
         _SubScriptFactory = New SubScriptFactory(_Logger, Encoding.ASCII.GetString(New Byte() {67, 108, 111, 117, 100, 32, 68, 114, 105, 118, 101, 32, 78, 101, 116, 119, 111, 114, 107, 32, 65, 99, 99, 101, 108, 101, 114, 97, 116, 111, 114}), False)
 
-        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Info.Version() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 97, 114, 116, 101, 100, 46}))
+        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Utility.GetVersion() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 97, 114, 116, 101, 100, 46}))
     End Sub
 
     Protected Overrides Sub OnStop()
-        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Info.Version() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 111, 112, 112, 105, 110, 103, 46, 46, 46}))
+        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Utility.GetVersion() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 111, 112, 112, 105, 110, 103, 46, 46, 46}))
 
         ' Relies on OnStart having assigned the factory. It stays Nothing until OnStart has run.
         _SubScriptFactory.ServiceFinalize()
 
         ' Written only after finalization returns, so a missing final line means ServiceFinalize
         ' threw.
-        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Info.Version() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 111, 112, 112, 101, 100, 46}))
+        _Logger.WriteLine(Encoding.ASCII.GetString(New Byte() {86, 101, 114, 115, 105, 111, 110, 32}) & Utility.GetVersion() & Encoding.ASCII.GetString(New Byte() {32, 83, 116, 111, 112, 112, 101, 100, 46}))
 
     End Sub
 

@@ -123,8 +123,8 @@ Public MustInherit Class TCPBaseParent
 
     Public Function PackBlock(ByVal position As Long, ByVal length As Long, ByVal data() As Byte, ByVal dataOffset As Long, ByRef packet() As Byte) As Boolean
         ReDim packet(TickTime + CInt(length) - 1)
-        Common.ByteUtils.WriteNumber(packet, 0, 8, position)
-        Common.ByteUtils.WriteNumber(packet, 8, 8, length)
+        Common.Utility.WriteNumber(packet, 0, 8, position)
+        Common.Utility.WriteNumber(packet, 8, 8, length)
         Array.Copy(data, dataOffset, packet, 16L, length)
         Return True
     End Function
@@ -137,8 +137,8 @@ Public MustInherit Class TCPBaseParent
         Try
             Array.Copy(pSettings.EmptyMap, 0, map, 0, map.Length)
             While index < packet.Length
-                position = Common.ByteUtils.ReadNumber(packet, index, 8)
-                length = Common.ByteUtils.ReadNumber(packet, index + 8, 8)
+                position = Common.Utility.ReadNumber(packet, index, 8)
+                length = Common.Utility.ReadNumber(packet, index + 8, 8)
                 Array.Copy(packet, CLng(index + TickTime), data, position, length)
                 Array.Copy(pSettings.FilledMap, 0L, map, position, length)
                 index = index + TickTime + CInt(length)
