@@ -303,9 +303,11 @@ namespace GartaZo
         /// </summary>
         public MasterAccountSession GetMasterAccountSession()
         {
-            // The master session shares this session's login and token. Logging out either one
-            // clears only its own fields.
-            return new MasterAccountSession(accountLogin);
+            // The master session shares this session's login, token and proxy. Logging out either
+            // one clears only its own fields.
+            MasterAccountSession masterSession = new MasterAccountSession(accountLogin);
+            masterSession.hProxy = hProxy;
+            return masterSession;
         }
 
         public Uploader GetFileUploader(string destinationPath)

@@ -1,0 +1,364 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Xml;
+using GartaZo;
+using Xunit;
+using File = GartaZo.File;
+
+/// <summary>
+/// Each job of the SDK through Session as a caller uses it, against the stand-in service.
+/// </summary>
+[Collection("StandIn")]
+public class GartaZoTests
+{
+    readonly StandIn standIn;
+    readonly byte[] data = Enumerable.Range(0, 5000).Select(i => (byte)(i * 31)).ToArray();
+
+    public GartaZoTests(StandIn standIn)
+    {
+        this.standIn = standIn;
+    }
+
+    static string Unique(string name)
+    {
+        return name + Guid.NewGuid().ToString("N").Substring(0, 8);
+    }
+
+    static string[] Names<T>(IEnumerable<T> items) where T : ItemBase
+    {
+        return items.Select(i => i.Path.Substring(i.Path.LastIndexOf('/') + 1)).OrderBy(n => n).ToArray();
+    }
+
+    static Folder Open(Session session, string path)
+    {
+        return session.GetFolder(path, 1, 100, FolderSortCode.Name, false);
+    }
+
+    static File Upload(Session session, string folder, string name, byte[] bytes)
+    {
+        session.GetFileUploader(folder).UploadFile(name, bytes);
+        return Open(session, folder).Files.Single(f => f.Path.EndsWith("/" + name));
+    }
+
+    /// <summary>Sends a command the SDK holds but has no public call for, as the tests' own setup.</summary>
+    void Command(APICommand command, params APIParam[] parameters)
+    {
+        var login = new AccountLogin(StandIn.AppKey, StandIn.UserName, StandIn.AppName, StandIn.Password, standIn.Proxy);
+        login.Login();
+        Transport.ExecuteCommand(command, parameters, login, standIn.Proxy);
+    }
+
+    static void AssertCode(ResponseCode code, Action call)
+    {
+        Assert.Equal((int)code, Assert.Throws<BrasavexException>(call).ErrorCode);
+    }
+
+    [Fact]
+    public void LogInAndLogOut()
+    {
+        AssertCode(ResponseCode.InvalidUserNameOrPassword, () => new Session(StandIn.AppKey, StandIn.UserName, "wrong", StandIn.AppName, standIn.Proxy));
+
+        Session session = standIn.Login();
+        Assert.Equal(StandIn.UserName, session.GetAccountInfo().UserName);
+        session.Logout();
+        Assert.Throws<SDKException>(() => session.GetAccountInfo());
+    }
+
+    [Fact]
+    public void ListFolders()
+    {
+        Session session = standIn.Login();
+        string top = Unique("list");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/a", top + "/b", top + "/c" });
+        Upload(session, top, "f.txt", data);
+
+        Folder first = session.GetFolder(top, 1, 2, FolderSortCode.Name, true);
+        Assert.Equal(new[] { 3, 1, 2, 0 }, new[] { first.TotalFolderCount, first.TotalFileCount, first.PageFolderCount, first.PageFileCount });
+        Assert.Equal(new[] { "c", "b" }, first.Folders.Select(f => f.Path.Substring(f.Path.LastIndexOf('/') + 1)));
+        Folder second = session.GetFolder(top, 2, 2, FolderSortCode.Name, true);
+        Assert.Equal(new[] { "a" }, Names(second.Folders));
+        Assert.Equal(new[] { "f.txt" }, Names(second.Files));
+
+        Folder child = session.GetRootFolder(1, 1000, FolderSortCode.Name, false).Folders.Single(f => f.Path.EndsWith("/" + top));
+        Assert.Equal(3, child.TotalFolderCount);
+        Assert.Throws<SDKException>(() => child.Files);
+        child.LoadChildren(1, 10, FolderSortCode.Name, false);
+        Assert.Equal(new[] { "a", "b", "c" }, Names(child.Folders));
+        Assert.Equal(new[] { "f.txt" }, Names(child.Files));
+
+        AssertCode(ResponseCode.FolderNotFound, () => Open(session, Unique("none")));
+    }
+
+    [Fact]
+    public void CreateCopyMoveRenameAndDeleteFolders()
+    {
+        Session session = standIn.Login();
+        string top = Unique("folders");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/src/inner", top + "/dest" });
+        Folder parent = Open(session, top);
+        Folder source = parent.Folders.Single(f => f.Path.EndsWith("/src"));
+        Folder destination = parent.Folders.Single(f => f.Path.EndsWith("/dest"));
+
+        destination.CopyFolders(new List<Folder> { source });
+        Assert.Equal(new[] { "inner" }, Names(Open(session, top + "/dest/src").Folders));
+        Assert.Equal(new[] { "dest", "src" }, Names(Open(session, top).Folders));
+
+        source.Rename("renamed");
+        Assert.EndsWith(top + "/renamed", source.Path);
+        destination.MoveFolders(new List<Folder> { source });
+        Assert.Equal(new[] { "dest" }, Names(Open(session, top).Folders));
+        Assert.Equal(new[] { "renamed", "src" }, Names(Open(session, top + "/dest").Folders));
+
+        session.DeleteFolders(new[] { top + "/dest" });
+        Assert.Empty(Open(session, top).Folders);
+        AssertCode(ResponseCode.FolderNotFound, () => session.DeleteFolders(new[] { top + "/dest" }));
+    }
+
+    [Fact]
+    public void CopyMoveRenameAndDeleteFiles()
+    {
+        Session session = standIn.Login();
+        string top = Unique("files");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/a", top + "/b" });
+        File file = Upload(session, top + "/a", "one.txt", data);
+        Folder b = Open(session, top).Folders.Single(f => f.Path.EndsWith("/b"));
+
+        b.CopyFiles(new List<File> { file });
+        Assert.Equal(new[] { "one.txt" }, Names(Open(session, top + "/a").Files));
+        file.Rename("two.txt");
+        Assert.EndsWith("/a/two.txt", file.Path);
+        b.MoveFiles(new List<File> { file });
+        Assert.Empty(Open(session, top + "/a").Files);
+        Assert.Equal(new[] { "one.txt", "two.txt" }, Names(Open(session, top + "/b").Files));
+
+        session.DeleteFiles(new[] { top + "/b/one.txt" });
+        Assert.Equal(new[] { "two.txt" }, Names(Open(session, top + "/b").Files));
+        AssertCode(ResponseCode.FileNotFound, () => session.DeleteFiles(new[] { top + "/b/one.txt" }));
+    }
+
+    [Fact]
+    public void UploadAndDownload()
+    {
+        Session session = standIn.Login();
+        string top = Unique("transfer");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        Uploader uploader = session.GetFileUploader(top);
+        Assert.False(uploader.HasUploadBegun);
+        Assert.Equal(0, uploader.GetPercentageUploaded());
+        uploader.UploadFile("data.bin", data);
+        Assert.True(uploader.IsUploadDone);
+        Assert.Equal(100, uploader.GetPercentageUploaded());
+        Assert.Throws<SDKException>(() => uploader.UploadFile("again.bin", data));
+
+        var stream = new MemoryStream();
+        FileDownloader downloader = session.GetFileDownloader();
+        downloader.DownloadToStream(top + "/data.bin", stream);
+        Assert.Equal(data, stream.ToArray());
+        string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Unique("download"))).FullName;
+        session.GetFileDownloader().DownloadToLocalFile(top + "/data.bin", folder, false);
+        Assert.Equal(data, System.IO.File.ReadAllBytes(Path.Combine(folder, "data.bin")));
+
+        File file = Open(session, top).Files.Single();
+        Assert.Equal(data.Length, file.SizeBytes);
+        stream = new MemoryStream();
+        file.DownloadToStream(stream);
+        Assert.Equal(data, stream.ToArray());
+        string local = Path.Combine(folder, "copy.bin");
+        file.DownloadToLocalFile(local, true);
+        Assert.Equal(data, System.IO.File.ReadAllBytes(local));
+
+        using (var client = new WebClient())
+        {
+            Assert.Equal(data, client.DownloadData(file.GetDownloadURL()));
+            Assert.Throws<WebException>(() => client.DownloadData(file.GetDownloadURL(60, "127.0.0.2")));
+        }
+        AssertCode(ResponseCode.FileNotFound, () => session.GetFileDownloader().DownloadToStream(top + "/none.bin", new MemoryStream()));
+    }
+
+    [Fact]
+    public void SideloadUrl()
+    {
+        Session session = standIn.Login();
+        string top = Unique("sideload");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string url = Upload(session, top, "source.txt", data).GetDownloadURL();
+
+        Open(session, top).SideloadUrl(url, "copy.txt", null);
+        session.SideloadUrl(url, top + "/second.txt", null);
+        Folder folder = Open(session, top);
+        Assert.Equal(new[] { "copy.txt", "second.txt", "source.txt" }, Names(folder.Files));
+        Assert.All(folder.Files, f => Assert.Equal(data.Length, f.SizeBytes));
+
+        AssertCode(ResponseCode.SideloadError, () => session.SideloadUrl("http://127.0.0.1:" + standIn.Port + "/missing", top + "/x.txt", null));
+    }
+
+    [Fact]
+    public void MetadataAndTags()
+    {
+        Session session = standIn.Login();
+        string top = Unique("meta");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        File file = Upload(session, top, "doc.txt", data);
+
+        file.SetMetadata(new[] { new MetadataInfo("author", "ann"), new MetadataInfo("year", "2026") });
+        Assert.Equal(new[] { "author : ann", "year : 2026" }, file.GetMetadata().Select(m => m.ToString()).OrderBy(m => m));
+        file.DeleteMetadata(new[] { "author" });
+        Assert.Equal(new[] { "year : 2026" }, file.GetMetadata().Select(m => m.ToString()));
+        file.DeleteAllMetadata();
+        Assert.Empty(file.GetMetadata());
+
+        file.SetTags(new[] { "red", "blue", "green" });
+        file.DeleteTags(new[] { "blue" });
+        Assert.Equal(new[] { "green", "red" }, file.GetTags().OrderBy(t => t));
+        file.DeleteAllTags();
+        Assert.Empty(file.GetTags());
+    }
+
+    [Fact]
+    public void Search()
+    {
+        Session session = standIn.Login();
+        string top = Unique("search"), term = Unique("term");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        File file = Upload(session, top, "found.txt", data);
+        file.SetMetadata(new[] { new MetadataInfo("topic", "about " + term) });
+        file.SetTags(new[] { term });
+
+        SearchResults byMetadata = session.SearchMetadata("topic", term, 10);
+        Assert.Equal(1, byMetadata.SearchCount);
+        SearchItem hit = byMetadata.Items.Single();
+        Assert.Equal("found.txt", hit.ItemName);
+        Assert.True(hit.IsFile);
+        Assert.Equal(file.Path, Assert.IsType<File>(hit.GetItemBase()).Path);
+
+        Command(APICommands.SET_TAGS, new APIParam("path", Open(session, top).Path), new APIParam("tag", term));
+        SearchResults byTag = session.SearchTags(term, 10);
+        Assert.Equal(2, byTag.SearchCount);
+        Assert.Equal(file.Path, byTag.Items.Single(i => i.IsFile).GetItemBase().Path);
+
+        // A search result carries no proxy: its calls go through the default one.
+        IWebProxy defaultProxy = WebRequest.DefaultWebProxy;
+        WebRequest.DefaultWebProxy = standIn.Proxy;
+        try
+        {
+            var folder = Assert.IsType<Folder>(byTag.Items.Single(i => !i.IsFile).GetItemBase());
+            Assert.Equal(1, folder.TotalFileCount);
+            Assert.Throws<SDKException>(() => folder.Files);
+            folder.LoadChildren(1, 10, FolderSortCode.Name, false);
+            Assert.Equal(new[] { "found.txt" }, Names(folder.Files));
+        }
+        finally
+        {
+            WebRequest.DefaultWebProxy = defaultProxy;
+        }
+    }
+
+    [Fact]
+    public void AccountInfoLimitsAndUsage()
+    {
+        Session session = standIn.Login();
+        session.SetAccountInfo("Ann", "Lee", "Q", "555-0100", "ann@example.com", EmailFormat.HTML, "1 Road", null, "Town", "ST", Countries.UnitedArabEmirates, "12345");
+        AccountInfo info = session.GetAccountInfo();
+        Assert.Equal(StandIn.UserName, info.UserName);
+        ContactInfo contact = info.ContactInfo;
+        Assert.Equal(new[] { "Ann", "Lee", "Q", "ann@example.com", "", "Town" }, new[] { contact.FirstName, contact.LastName, contact.MiddleInitial, contact.EmailAddress, contact.AddressLine2, contact.City });
+        Assert.Equal(EmailFormat.HTML, contact.EmailFormat);
+        Assert.Equal(Countries.UnitedArabEmirates, contact.Country);
+
+        Assert.Empty(session.GetAccountLimits());
+        long before = session.GetAccountUsage().Single(u => u.FeatureName == "StorageAmount").TotalUsageAmount;
+        string top = Unique("usage");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        Upload(session, top, "used.bin", data);
+        Assert.Equal(before + data.Length, session.GetAccountUsage().Single(u => u.FeatureName == "StorageAmount").TotalUsageAmount);
+    }
+
+    [Fact]
+    public void HostedItems()
+    {
+        Session session = standIn.Login();
+        string top = Unique("hosted");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        File file = Upload(session, top, "shared.txt", data);
+        Command(APICommands.CREATE_HOSTED_ITEM, new APIParam("path", file.Path));
+        Command(APICommands.CREATE_HOSTED_ITEM, new APIParam("path", "/" + top));
+
+        HostedItem[] items = session.ListHostedItems(1, 1000);
+        HostedItem sharedFile = items.Single(i => i.SharePath == "/" + top + "/shared.txt");
+        Assert.True(sharedFile.IsFile);
+        Assert.Equal("File : /" + top + "/shared.txt", sharedFile.ToString());
+        Assert.Equal("http://127.0.0.1/node/" + StandIn.AppName + "/" + StandIn.UserName + "/" + top + "/shared.txt", sharedFile.GetFileURL());
+        HostedItem sharedFolder = items.Single(i => i.SharePath == "/" + top);
+        Assert.False(sharedFolder.IsFile);
+        Assert.Throws<SDKException>(() => sharedFolder.GetFileURL());
+
+        MasterAccountSession master = session.GetMasterAccountSession();
+        master.ImpersonateUser(Unique("someone"));
+        Assert.Throws<SDKException>(() => master.ListHostedItems(1, 10));
+    }
+
+    [Fact]
+    public void MasterAccount()
+    {
+        MasterAccountSession master = standIn.Login().GetMasterAccountSession();
+        string child = Unique("child");
+        master.CreateChildAccount(child, "childpass", "Kid", "Doe", null, null, "kid@example.com", EmailFormat.Text, null, null, "Town", null, Countries.UnitedStates, null);
+        Assert.Contains(child, master.ListChildAccounts(1, 1000));
+        AssertCode(ResponseCode.DuplicateUserNameUnderAppKey, () => master.CreateChildAccount(child, "x", null, null, null, null, null, EmailFormat.Text, null, null, null, null, Countries.UnitedStates, null));
+
+        Assert.Null(master.GetAccountNotes(child));
+        var notes = new XmlDocument();
+        notes.LoadXml("<notes><note>paid &amp; active</note></notes>");
+        master.SetAccountNotes(child, notes);
+        Assert.Equal(notes.OuterXml, master.GetAccountNotes(child).OuterXml);
+        master.SetAccountLimits(child, new[] { new AccountLimitData(LimitFeature.StorageAmount, 8000) });
+        master.GetFileUploader(child, "/").UploadFile("for-child.txt", data);
+
+        master.ImpersonateUser(child);
+        Assert.Equal("Kid", master.GetAccountInfo().ContactInfo.FirstName);
+        Assert.Equal("StorageAmount: 8000", master.GetAccountLimits().Single().ToString());
+        Folder root = master.GetRootFolder(1, 10, FolderSortCode.Name, false);
+        Assert.Equal("//" + StandIn.AppName + "/" + child + "/", root.Path);
+        Assert.Equal(new[] { "for-child.txt" }, Names(root.Files));
+        master.StopUserImpersonation();
+        Assert.Equal(StandIn.UserName, master.GetAccountInfo().UserName);
+
+        var childSession = new Session(StandIn.AppKey, child, "childpass", StandIn.AppName, standIn.Proxy);
+        AssertCode(ResponseCode.OutOfBytes, () => childSession.GetFileUploader("/").UploadFile("too-big.bin", data));
+        childSession.Logout();
+        master.DeleteChildAccount(child);
+        Assert.DoesNotContain(child, master.ListChildAccounts(1, 1000));
+        AssertCode(ResponseCode.InvalidUserNameOrPassword, () => new Session(StandIn.AppKey, child, "childpass", StandIn.AppName, standIn.Proxy));
+    }
+
+    [Fact]
+    public void ImagesAndTranscoding()
+    {
+        Session session = standIn.Login();
+        string top = Unique("media");
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        File image = Upload(session, top, "photo.jpg", data);
+        image.ResizeImage("small.jpg", 10, 10);
+        image.RotateFlipImage("turned.jpg", RotateType.Rotate90, FlipType.FlipHorizontal);
+        AssertCode(ResponseCode.InvalidImageDimensions, () => image.ResizeImage("flat.jpg", 10, 0));
+
+        File sound = Upload(session, top, "song.wav", data);
+        sound.TranscodeAudio("song.wav", new[] { new AudioTranscodingOptions(AudioTranscodingOptionList.NumberOfChannels, "2") }, new TranscodingFormat("mp3"), null);
+        File clip = Upload(session, top, "clip.avi", data);
+        clip.TranscodeVideo("clip", new[] { new VideoTranscodingOptions(VideoTranscodingOptionList.scale, "320x240") }, new TranscodingFormat("mp4"), null);
+
+        Folder folder = Open(session, top);
+        Assert.Equal(new[] { "clip.avi", "clip.mp4", "photo.jpg", "small.jpg", "song.mp3", "song.wav", "turned.jpg" }, Names(folder.Files));
+    }
+
+    [Fact]
+    public void ExpiredSessionLogsInAgain()
+    {
+        Session session = standIn.Login();
+        standIn.ExpireSessions();
+        Assert.Equal(StandIn.UserName, session.GetAccountInfo().UserName);
+    }
+}
