@@ -24,7 +24,8 @@ namespace GartaZo
         }
 
         /// <summary>
-        /// An item from a listing. Its path is absolute, and pathRoot is its first three segments.
+        /// An item from a listing. Its path is absolute, and pathRoot is that path up to and
+        /// including the user name.
         /// Example: "//a/u/x/y" gives "//a/u/".
         /// </summary>
         internal ItemBase(AccountLogin accountLogin, FSItemAttributes attributes, WebProxy hProxy)

@@ -32,6 +32,15 @@ public class GartaZoTests
         return items.Select(i => i.Path.Substring(i.Path.LastIndexOf('/') + 1)).OrderBy(n => n).ToArray();
     }
 
+    /// <summary>Creates a folder of a unique name under the root, or only the given folders inside it.</summary>
+    static string NewFolder(Session session, string name, params string[] inside)
+    {
+        string top = Unique(name);
+        string[] paths = inside.Length == 0 ? new[] { top } : inside.Select(f => top + "/" + f).ToArray();
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(paths);
+        return top;
+    }
+
     static Folder Open(Session session, string path)
     {
         return session.GetFolder(path, 1, 100, FolderSortCode.Name, false);
@@ -71,8 +80,7 @@ public class GartaZoTests
     public void ListFolders()
     {
         Session session = standIn.Login();
-        string top = Unique("list");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/a", top + "/b", top + "/c" });
+        string top = NewFolder(session, "list", "a", "b", "c");
         Upload(session, top, "f.txt", data);
 
         Folder first = session.GetFolder(top, 1, 2, FolderSortCode.Name, true);
@@ -96,8 +104,7 @@ public class GartaZoTests
     public void CreateCopyMoveRenameAndDeleteFolders()
     {
         Session session = standIn.Login();
-        string top = Unique("folders");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/src/inner", top + "/dest" });
+        string top = NewFolder(session, "folders", "src/inner", "dest");
         Folder parent = Open(session, top);
         Folder source = parent.Folders.Single(f => f.Path.EndsWith("/src"));
         Folder destination = parent.Folders.Single(f => f.Path.EndsWith("/dest"));
@@ -121,8 +128,7 @@ public class GartaZoTests
     public void CopyMoveRenameAndDeleteFiles()
     {
         Session session = standIn.Login();
-        string top = Unique("files");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/a", top + "/b" });
+        string top = NewFolder(session, "files", "a", "b");
         File file = Upload(session, top + "/a", "one.txt", data);
         Folder b = Open(session, top).Folders.Single(f => f.Path.EndsWith("/b"));
 
@@ -143,8 +149,7 @@ public class GartaZoTests
     public void UploadAndDownload()
     {
         Session session = standIn.Login();
-        string top = Unique("transfer");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "transfer");
         Uploader uploader = session.GetFileUploader(top);
         Assert.False(uploader.HasUploadBegun);
         Assert.Equal(0, uploader.GetPercentageUploaded());
@@ -182,8 +187,7 @@ public class GartaZoTests
     public void SideloadUrl()
     {
         Session session = standIn.Login();
-        string top = Unique("sideload");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "sideload");
         string url = Upload(session, top, "source.txt", data).GetDownloadURL();
 
         Open(session, top).SideloadUrl(url, "copy.txt", null);
@@ -199,8 +203,7 @@ public class GartaZoTests
     public void MetadataAndTags()
     {
         Session session = standIn.Login();
-        string top = Unique("meta");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "meta");
         File file = Upload(session, top, "doc.txt", data);
 
         file.SetMetadata(new[] { new MetadataInfo("author", "ann"), new MetadataInfo("year", "2026") });
@@ -221,8 +224,7 @@ public class GartaZoTests
     public void Search()
     {
         Session session = standIn.Login();
-        string top = Unique("search"), term = Unique("term");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "search"), term = Unique("term");
         File file = Upload(session, top, "found.txt", data);
         file.SetMetadata(new[] { new MetadataInfo("topic", "about " + term) });
         file.SetTags(new[] { term });
@@ -270,8 +272,7 @@ public class GartaZoTests
 
         Assert.Empty(session.GetAccountLimits());
         long before = session.GetAccountUsage().Single(u => u.FeatureName == "StorageAmount").TotalUsageAmount;
-        string top = Unique("usage");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "usage");
         Upload(session, top, "used.bin", data);
         Assert.Equal(before + data.Length, session.GetAccountUsage().Single(u => u.FeatureName == "StorageAmount").TotalUsageAmount);
     }
@@ -280,8 +281,7 @@ public class GartaZoTests
     public void HostedItems()
     {
         Session session = standIn.Login();
-        string top = Unique("hosted");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "hosted");
         File file = Upload(session, top, "shared.txt", data);
         Command(APICommands.CREATE_HOSTED_ITEM, new APIParam("path", file.Path));
         Command(APICommands.CREATE_HOSTED_ITEM, new APIParam("path", "/" + top));
@@ -338,8 +338,7 @@ public class GartaZoTests
     public void ImagesAndTranscoding()
     {
         Session session = standIn.Login();
-        string top = Unique("media");
-        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top });
+        string top = NewFolder(session, "media");
         File image = Upload(session, top, "photo.jpg", data);
         image.ResizeImage("small.jpg", 10, 10);
         image.RotateFlipImage("turned.jpg", RotateType.Rotate90, FlipType.FlipHorizontal);
