@@ -99,6 +99,9 @@ record Call(IFormCollection Form, Account Session, byte[] Fetched)
     }
 
     public StringValues All(string key) => Form[key];
+
+    /// <summary>A call with no form, made by the store itself for an account.</summary>
+    public static Call For(Account account) => new(new FormCollection(null), account, null);
 }
 
 class Store
@@ -140,7 +143,7 @@ class Store
             ["IMFS/MoveFiles.ashx"] = c => Transfer(c, "srcFilePath", true, true),
             ["IMFS/RenameFolder.ashx"] = c => Rename(c, "folderPath", "newFolderName", false),
             ["IMFS/RenameFile.ashx"] = c => Rename(c, "filePath", "newFileName", true),
-            ["IMFS/GetDownloadNodes.ashx"] = c => c.All("filePath").Select(p => new XElement("DownloadNode", FindFile(c, p).Absolute.Length > 0 ? "http://127.0.0.1:" + Port + "/node" : "")).ToList(),
+            ["IMFS/GetDownloadNodes.ashx"] = c => c.All("filePath").Select(p => { FindFile(c, p); return new XElement("DownloadNode", "http://127.0.0.1:" + Port + "/node"); }).ToList(),
             ["IMFS/GetUploadNode.ashx"] = GetUploadNode,
             ["IMFS/GetDownloadLinks.ashx"] = GetDownloadLinks,
             ["IMFS/Sideload.ashx"] = c => Save(c, c.Need("destFilePath"), c.Fetched ?? throw new ServiceError(70120, "The URL could not be sideloaded.")),
@@ -464,7 +467,7 @@ class Store
             try
             {
                 if (!uploadTokens.Remove(query["uploadToken"].ToString(), out var account)) throw new ServiceError(70121, "Invalid upload request.");
-                var call = new Call(new FormCollection(null), account, null);
+                var call = Call.For(account);
                 string folder = FindFolder(call, query["destFolderPath"]).Absolute.TrimEnd('/');
                 string boundary = "--" + Regex.Match(context.Request.ContentType ?? "", "boundary=(.+)$").Groups[1].Value;
                 int start = bytes.AsSpan().IndexOf(Encoding.ASCII.GetBytes(boundary));
@@ -504,7 +507,7 @@ class Store
     {
         if (!links.TryGetValue(token, out var link) || link.Expires < DateTime.Now) return null;
         if (!string.IsNullOrEmpty(link.RestrictedIP) && link.RestrictedIP != context.Connection.RemoteIpAddress?.ToString()) return null;
-        var call = new Call(new FormCollection(null), link.Owner, null);
+        var call = Call.For(link.Owner);
         var file = Find(call, string.Join("/", link.Segments), true).Item;
         if (file is not { IsFile: true }) return null;
         link.Owner.Downloaded += file.Data.Length;
@@ -518,7 +521,7 @@ class Store
         if (segments.Length < 3 || !accounts.TryGetValue(segments[1], out var owner) || owner.AppName != segments[0]) return null;
         string relative = "/" + string.Join("/", segments[2..]);
         if (!owner.Hosted.Any(h => (relative + "/").StartsWith(h.TrimEnd('/') + "/", StringComparison.OrdinalIgnoreCase))) return null;
-        var file = Find(new Call(new FormCollection(null), owner, null), relative, true).Item;
+        var file = Find(Call.For(owner), relative, true).Item;
         if (file is not { IsFile: true }) return null;
         owner.Downloaded += file.Data.Length;
         return file.Data;
