@@ -45,10 +45,10 @@ class Item
 
     public Item(string name, bool isFile) { Name = name; IsFile = isFile; }
 
-    public Item Copy(string name)
+    public Item Copy()
     {
-        var copy = new Item(name, IsFile) { Data = Data, Metadata = new(Metadata, StringComparer.OrdinalIgnoreCase), Tags = new(Tags) };
-        foreach (var child in Children.Values) copy.Children[child.Name] = child.Copy(child.Name);
+        var copy = new Item(Name, IsFile) { Data = Data, Metadata = new(Metadata, StringComparer.OrdinalIgnoreCase), Tags = new(Tags) };
+        foreach (var child in Children.Values) copy.Children[child.Name] = child.Copy();
         return copy;
     }
 
@@ -417,7 +417,7 @@ class Store
             var source = isFile ? FindFile(call, path) : FindFolder(call, path);
             if (!isFile && (destination.Absolute + "/").StartsWith(source.Absolute + "/", StringComparison.OrdinalIgnoreCase))
                 throw new ServiceError(70005, "A folder cannot go into itself: " + path);
-            Add(destination.Item, move ? source.Item : source.Item.Copy(source.Item.Name));
+            Add(destination.Item, move ? source.Item : source.Item.Copy());
             if (move) Parent(call, path).Folder.Children.Remove(source.Item.Name);
         }
         return null;
