@@ -175,7 +175,7 @@ namespace GartaZo
             string base64Hash = Convert.ToBase64String(hash);
 
             // build upload URL
-            String uploadUrl = "https://" + node.Host + "/Upload.ashx?uploadToken=" + node.AccessToken + "&destFolderPath=" + System.Web.HttpUtility.UrlEncode(this.destinationPath) + "&Md5=" + base64Hash;
+            String uploadUrl = "https://" + node.Host + "/Upload.ashx?uploadToken=" + node.AccessToken + "&destFolderPath=" + System.Web.HttpUtility.UrlEncode(this.destinationPath) + "&Md5=" + System.Web.HttpUtility.UrlEncode(base64Hash);
 
             // boundary
             String boundary = "----------------------------" + DateTime.Now.Ticks.ToString("x");

@@ -11,6 +11,7 @@ using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Text.RegularExpressions;
+using System.Xml;
 using System.Xml.Linq;
 using Microsoft.Extensions.Primitives;
 
@@ -221,7 +222,11 @@ class Store
     static async Task Reply(HttpContext context, XElement response)
     {
         context.Response.ContentType = "text/xml";
-        await context.Response.WriteAsync(response.ToString(SaveOptions.DisableFormatting), Encoding.ASCII);
+        // ASCII, as the SDK reads replies: each character outside it goes out as a character reference.
+        var body = new MemoryStream();
+        using (var writer = XmlWriter.Create(body, new XmlWriterSettings { Encoding = Encoding.ASCII, OmitXmlDeclaration = true }))
+            response.Save(writer);
+        await context.Response.Body.WriteAsync(body.ToArray());
     }
 
     async Task<XElement> Command(HttpContext context, string name)

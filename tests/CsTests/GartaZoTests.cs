@@ -150,34 +150,36 @@ public class GartaZoTests
     {
         Session session = standIn.Login();
         string top = NewFolder(session, "transfer");
+        // The MD5 of these contents in Base64 holds a '+', which the upload URL must carry encoded.
+        byte[] contents = data.Take(4991).ToArray();
         Uploader uploader = session.GetFileUploader(top);
         Assert.False(uploader.HasUploadBegun);
         Assert.Equal(0, uploader.GetPercentageUploaded());
-        uploader.UploadFile("data.bin", data);
+        uploader.UploadFile("data.bin", contents);
         Assert.True(uploader.IsUploadDone);
         Assert.Equal(100, uploader.GetPercentageUploaded());
-        Assert.Throws<SDKException>(() => uploader.UploadFile("again.bin", data));
+        Assert.Throws<SDKException>(() => uploader.UploadFile("again.bin", contents));
 
         var stream = new MemoryStream();
         FileDownloader downloader = session.GetFileDownloader();
         downloader.DownloadToStream(top + "/data.bin", stream);
-        Assert.Equal(data, stream.ToArray());
+        Assert.Equal(contents, stream.ToArray());
         string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Unique("download"))).FullName;
         session.GetFileDownloader().DownloadToLocalFile(top + "/data.bin", folder, false);
-        Assert.Equal(data, System.IO.File.ReadAllBytes(Path.Combine(folder, "data.bin")));
+        Assert.Equal(contents, System.IO.File.ReadAllBytes(Path.Combine(folder, "data.bin")));
 
         File file = Open(session, top).Files.Single();
-        Assert.Equal(data.Length, file.SizeBytes);
+        Assert.Equal(contents.Length, file.SizeBytes);
         stream = new MemoryStream();
         file.DownloadToStream(stream);
-        Assert.Equal(data, stream.ToArray());
+        Assert.Equal(contents, stream.ToArray());
         string local = Path.Combine(folder, "copy.bin");
         file.DownloadToLocalFile(local, true);
-        Assert.Equal(data, System.IO.File.ReadAllBytes(local));
+        Assert.Equal(contents, System.IO.File.ReadAllBytes(local));
 
         using (var client = new WebClient())
         {
-            Assert.Equal(data, client.DownloadData(file.GetDownloadURL()));
+            Assert.Equal(contents, client.DownloadData(file.GetDownloadURL()));
             Assert.Throws<WebException>(() => client.DownloadData(file.GetDownloadURL(60, "127.0.0.2")));
         }
         AssertCode(ResponseCode.FileNotFound, () => session.GetFileDownloader().DownloadToStream(top + "/none.bin", new MemoryStream()));
@@ -206,8 +208,8 @@ public class GartaZoTests
         string top = NewFolder(session, "meta");
         File file = Upload(session, top, "doc.txt", data);
 
-        file.SetMetadata(new[] { new MetadataInfo("author", "ann"), new MetadataInfo("year", "2026") });
-        Assert.Equal(new[] { "author : ann", "year : 2026" }, file.GetMetadata().Select(m => m.ToString()).OrderBy(m => m));
+        file.SetMetadata(new[] { new MetadataInfo("author", "Zoë"), new MetadataInfo("year", "2026") });
+        Assert.Equal(new[] { "author : Zoë", "year : 2026" }, file.GetMetadata().Select(m => m.ToString()).OrderBy(m => m));
         file.DeleteMetadata(new[] { "author" });
         Assert.Equal(new[] { "year : 2026" }, file.GetMetadata().Select(m => m.ToString()));
         file.DeleteAllMetadata();
