@@ -512,11 +512,7 @@ class Store
     {
         if (!links.TryGetValue(token, out var link) || link.Expires < DateTime.Now) return null;
         if (!string.IsNullOrEmpty(link.RestrictedIP) && link.RestrictedIP != context.Connection.RemoteIpAddress?.ToString()) return null;
-        var call = Call.For(link.Owner);
-        var file = Find(call, string.Join("/", link.Segments), true).Item;
-        if (file is not { IsFile: true }) return null;
-        link.Owner.Downloaded += file.Data.Length;
-        return file.Data;
+        return Download(link.Owner, string.Join("/", link.Segments));
     }
 
     /// <summary>A download node serves "app/user/path" while that path, or a folder above it, is hosted.</summary>
@@ -526,7 +522,13 @@ class Store
         if (segments.Length < 3 || !accounts.TryGetValue(segments[1], out var owner) || owner.AppName != segments[0]) return null;
         string relative = "/" + string.Join("/", segments[2..]);
         if (!owner.Hosted.Any(h => (relative + "/").StartsWith(h.TrimEnd('/') + "/", StringComparison.OrdinalIgnoreCase))) return null;
-        var file = Find(Call.For(owner), relative, true).Item;
+        return Download(owner, relative);
+    }
+
+    /// <summary>The bytes of the file at path in the owner's tree, counted as downloaded; null where there is no file.</summary>
+    byte[] Download(Account owner, string path)
+    {
+        var file = Find(Call.For(owner), path, true).Item;
         if (file is not { IsFile: true }) return null;
         owner.Downloaded += file.Data.Length;
         return file.Data;
