@@ -50,12 +50,12 @@ Public Class Utility
 
         serializer.Serialize(stream, obj)
 
-        Return Encoding.ASCII.GetString(stream.ToArray)
+        Return Encoding.UTF8.GetString(stream.ToArray)
     End Function
 
     Public Shared Function DeserializeObject(ByVal xml As String, ByVal objectType As Type) As Object
         Dim serializer As New XmlSerializer(objectType)
-        Dim stream As New MemoryStream(Encoding.ASCII.GetBytes(xml))
+        Dim stream As New MemoryStream(Encoding.UTF8.GetBytes(xml))
 
         Return serializer.Deserialize(stream)
     End Function
@@ -285,11 +285,15 @@ Public Class Utility
     End Function
 
     Public Shared Function ComputeMd5(ByVal data As Byte()) As Byte()
-        Return Md5Hasher.ComputeHash(data)
+        SyncLock Md5Hasher
+            Return Md5Hasher.ComputeHash(data)
+        End SyncLock
     End Function
 
     Public Shared Function ComputeSha512Hex(ByVal bytes As Byte()) As String
-        Return BytesToHex(Sha512Hasher.ComputeHash(bytes))
+        SyncLock Sha512Hasher
+            Return BytesToHex(Sha512Hasher.ComputeHash(bytes))
+        End SyncLock
     End Function
 
     Public Shared Function ComputeSha512Hex(ByVal text As String) As String

@@ -34,6 +34,13 @@ Public Class UtilityTests
         Dim hex = Utility.ComputeSha512Hex(abc)
         Assert.Equal(hex, Utility.ComputeSha512Hex("abc"))
         Assert.Equal(SHA512.Create.ComputeHash(abc), Utility.HexToBytes(hex))
+
+        ' The shared hashers give every thread its own right digest.
+        Parallel.For(0, 2000, Sub(i)
+                                  Dim bytes = BitConverter.GetBytes(i)
+                                  Assert.Equal(MD5.Create.ComputeHash(bytes), Utility.ComputeMd5(bytes))
+                                  Assert.Equal(SHA512.Create.ComputeHash(bytes), Utility.HexToBytes(Utility.ComputeSha512Hex(bytes)))
+                              End Sub)
     End Sub
 
     <Fact>
@@ -69,6 +76,8 @@ Public Class UtilityTests
         Assert.Equal(license.ToString, read.ToString)
         Assert.Equal(license.LicenseDate, read.LicenseDate)
         Assert.Equal(license.LicenseText, read.LicenseText)
+        ' Text outside ASCII comes back as it went in.
+        Assert.Equal("Zoë", Utility.DeserializeObject(Utility.SerializeObject("Zoë"), GetType(String)))
     End Sub
 
     <Fact>
