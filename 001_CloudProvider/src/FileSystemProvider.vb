@@ -101,11 +101,12 @@ Public Class FileSystemProvider
         Try
             objList = New List(Of String)
             ' Only top-level files are listed, as full paths; the loop strips the root so entries
-            ' match the names the other methods take.
-            objList.AddRange(Directory.GetFiles(_strFileSystemRoot))
+            ' match the names the other methods take. An empty root lists the current directory.
+            Dim listRoot As String = If(Common.Utility.IsEmpty(_strFileSystemRoot), "." + Path.DirectorySeparatorChar, _strFileSystemRoot)
+            objList.AddRange(Directory.GetFiles(listRoot))
 
             For i As Integer = 0 To objList.Count - 1
-                objList(i) = objList(i).Replace(_strFileSystemRoot, Encoding.ASCII.GetString(New Byte() {}))
+                objList(i) = objList(i).Replace(listRoot, Encoding.ASCII.GetString(New Byte() {}))
             Next
 
             Return True

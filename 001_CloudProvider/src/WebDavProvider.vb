@@ -131,8 +131,7 @@ Public Class WebDavProvider
         Dim uriString As String
         Dim responseCode As Integer = 0
         uriString = Me.BuildRequestUri(path, True)
-        ' Data is only read when the response declares a positive ContentLength. Otherwise
-        ' this can return True with fileData unchanged.
+        ' The whole body is read into fileData, whether or not the response declares its length.
         If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {71, 69, 84}), Nothing, Nothing, fileData, responseCode, False) = False OrElse responseCode <> 200) Then
             Return False
         Else
@@ -236,8 +235,8 @@ Public Class WebDavProvider
 
             Try
 
-                ' A ContentLength of 0 or -1 (unknown length) leaves responseData as passed
-                ' in.
+                ' A declared length is read into a buffer of that size; a body of no declared
+                ' length (-1, as in a chunked reply) or of length 0 is read to its end.
                 If (azureResponse.ContentLength > 0) Then
                     responseData = New Byte(CInt(azureResponse.ContentLength) - 1) {}
                     Using responseStream As System.IO.Stream = azureResponse.GetResponseStream()
@@ -262,6 +261,11 @@ Public Class WebDavProvider
 
                     End Using
 
+                Else
+                    Using responseStream As System.IO.Stream = azureResponse.GetResponseStream(), bodyStream As New System.IO.MemoryStream()
+                        responseStream.CopyTo(bodyStream)
+                        responseData = bodyStream.ToArray()
+                    End Using
                 End If
 
                 responseCode = CType(azureResponse.StatusCode, Integer)
@@ -274,6 +278,9 @@ Public Class WebDavProvider
             End Try
 
         Catch ex As System.Exception
+
+            ' The error reply that a WebException carries is closed, so its connection is let go.
+            If TypeOf ex Is WebException AndAlso CType(ex, WebException).Response IsNot Nothing Then CType(ex, WebException).Response.Close()
 
             If (verb = System.Text.Encoding.UTF8.GetString(New Byte() {68, 69, 76, 69, 84, 69})) Then
                 ' The status is found by searching the exception text, and the match must not

@@ -33,21 +33,40 @@ Public Class FileSystemProviderTests
         Assert.False(provider.UploadObject("any", "..\" & escaped, {9}))
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath, escaped)))
         Assert.Contains(escaped, LogText("FileSystemProviderTests"))
+
+        ' With no root setting the provider works in the current directory, listing included.
+        Dim current = Environment.CurrentDirectory
+        Environment.CurrentDirectory = folder
+        Try
+            Dim here As New FileSystemProvider(New Common.Logger("FileSystemProviderTests"), New Hashtable)
+            Assert.True(here.ListObjects("any", names))
+            Assert.Equal({"b.txt"}, names)
+            Assert.True(here.DownloadObject("any", names.Single, data, False))
+            Assert.Equal(New Byte() {4, 5}, data)
+        Finally
+            Environment.CurrentDirectory = current
+        End Try
     End Sub
 End Class
 
 ''' <summary>
 ''' The WebDAV server at WEBDAV_URL (.ci/run starts one), or else one that this fixture starts on a
-''' free loopback port from tests/webdav and stops after the tests.
+''' free loopback port from tests/webdav; and always one of its own that sends every reply chunked,
+''' with no length. Both stop after the tests.
 ''' </summary>
 Public Class WebDavServer
     Implements IDisposable
 
     Public ReadOnly Url As String = Environment.GetEnvironmentVariable("WEBDAV_URL")
-    Private ReadOnly _server As Process
+    Public ReadOnly ChunkedUrl As String
+    Private ReadOnly _servers As New List(Of Process)
 
     Public Sub New()
-        If Not String.IsNullOrEmpty(Url) Then Return
+        If String.IsNullOrEmpty(Url) Then Url = Start("")
+        ChunkedUrl = Start("chunked")
+    End Sub
+
+    Private Function Start(ByVal mode As String) As String
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -56,25 +75,25 @@ Public Class WebDavServer
         Do Until Directory.Exists(Path.Combine(folder, "tests", "webdav"))
             folder = Path.GetDirectoryName(folder.TrimEnd("/"c))
         Loop
-        _server = Process.Start(New ProcessStartInfo("node", "server.js " & port) With {
-            .WorkingDirectory = Path.Combine(folder, "tests", "webdav"), .UseShellExecute = False})
-        Url = "http://127.0.0.1:" & port
+        _servers.Add(Process.Start(New ProcessStartInfo("node", "server.js " & port & " " & mode) With {
+            .WorkingDirectory = Path.Combine(folder, "tests", "webdav"), .UseShellExecute = False}))
         For attempt = 1 To 100
             Try
                 Using New TcpClient("127.0.0.1", port)
                 End Using
-                Return
+                Exit For
             Catch ex As SocketException
                 Threading.Thread.Sleep(100)
             End Try
         Next
-    End Sub
+        Return "http://127.0.0.1:" & port
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If _server IsNot Nothing Then
-            _server.Kill()
-            _server.WaitForExit()
-        End If
+        For Each server In _servers
+            server.Kill()
+            server.WaitForExit()
+        Next
     End Sub
 End Class
 
@@ -111,5 +130,15 @@ Public Class WebDavProviderTests
         Assert.False(provider.ListFolder(folder, items, False))
         Assert.Empty(items)
         Assert.Contains("404", LogText("WebDavProviderTests"))
+
+        ' A server that streams its replies, chunked with no length, is read to the end.
+        Dim streaming As New WebDavProvider(New SolutionComms.ConnectionSettings With {
+            .ServerUrl = _server.ChunkedUrl & "/", .Timeout = 10000, .EventLog = settings.EventLog}, Nothing)
+        Assert.True(streaming.CreateFolder(folder))
+        Assert.True(streaming.UploadFile(folder & "/c.txt", {6, 7}))
+        Assert.True(streaming.ListFolder(folder, items, False))
+        Assert.Equal({"c.txt"}, items)
+        Assert.True(streaming.DownloadFile(folder & "/c.txt", data))
+        Assert.Equal(New Byte() {6, 7}, data)
     End Sub
 End Class
