@@ -90,8 +90,10 @@ Public Class AzureProvider
     Public Function RequestDelete(ByVal pRequest As FileRequest) As Boolean
         Dim providerThread As ProviderThread = GetThread(1 + _NextContainerIndex)
         ' Deletes and uploads share this counter, so they interleave over primary slots
-        ' 1..PrimaryThreadCount.
-        _NextContainerIndex = (_NextContainerIndex + 1) Mod SyncFile.PrimaryThreadCount
+        ' 1..PrimaryThreadCount. Replies move it too, so it changes under SyncRoot.
+        SyncLock SyncFile.SyncRoot
+            _NextContainerIndex = (_NextContainerIndex + 1) Mod SyncFile.PrimaryThreadCount
+        End SyncLock
         If providerThread IsNot Nothing Then Return SendMessage(providerThread, BuildDeleteRequest(providerThread, pRequest.SessionID, pRequest.FileID))
         System.Threading.Thread.Sleep(1000)
         Return False
@@ -99,7 +101,9 @@ Public Class AzureProvider
 
     Public Function RequestUpload(ByVal pRequest As FileRequest, ByVal pData As Byte()) As Boolean
         Dim providerThread As ProviderThread = GetThread(1 + _NextContainerIndex)
-        _NextContainerIndex = (_NextContainerIndex + 1) Mod SyncFile.PrimaryThreadCount
+        SyncLock SyncFile.SyncRoot
+            _NextContainerIndex = (_NextContainerIndex + 1) Mod SyncFile.PrimaryThreadCount
+        End SyncLock
         If providerThread IsNot Nothing Then
             If Not SendMessage(providerThread, BuildUploadRequest(providerThread, pRequest.SessionID, pRequest.FileID, pData)) Then
                 Return False
@@ -148,7 +152,7 @@ Public Class AzureProvider
                         SyncFile.Complete(uploadRequest.SessionID, uploadRequest.FileID, Nothing)
                     End If
                     SyncLock SyncFile.SyncRoot
-                        _NextContainerIndex += 1
+                        _NextContainerIndex = (_NextContainerIndex + 1) Mod SyncFile.PrimaryThreadCount
                     End SyncLock
                 Finally
                     ' Unlock and Save run even if handling the reply throws.

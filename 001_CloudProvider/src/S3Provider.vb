@@ -166,22 +166,24 @@ Public Class S3Provider
                 Try
                     Dim req As New Amazon.S3.Model.GetObjectRequest()
                     req.WithBucketName(bucketname).WithKey(resource)
-                    Dim resp As Amazon.S3.Model.GetObjectResponse = client.GetObject(req)
-                    ' CInt throws for objects over Integer.MaxValue bytes, which ends in the Catch
-                    ' and returns False. A zero-length object gives an empty array and returns
-                    ' True.
-                    ReDim data(CInt(resp.ContentLength) - 1)
-                    Dim offset As Integer = 0
-                    Dim read As Integer = 0
+                    ' Disposing the response closes its stream, so the connection is let go.
+                    Using resp As Amazon.S3.Model.GetObjectResponse = client.GetObject(req)
+                        ' CInt throws for objects over Integer.MaxValue bytes, which ends in the Catch
+                        ' and returns False. A zero-length object gives an empty array and returns
+                        ' True.
+                        ReDim data(CInt(resp.ContentLength) - 1)
+                        Dim offset As Integer = 0
+                        Dim read As Integer = 0
 
-                    ' Read may return fewer bytes than requested, so it keeps reading until the
-                    ' buffer is full or the stream ends.
-                    Do
-                        read = resp.ResponseStream.Read(data, offset, data.Length - offset)
-                        offset += read
-                    Loop While read > 0 AndAlso offset < data.Length
-                    ' If the stream ends early, this returns False without logging anything.
-                    Return (offset = data.Length)
+                        ' Read may return fewer bytes than requested, so it keeps reading until the
+                        ' buffer is full or the stream ends.
+                        Do
+                            read = resp.ResponseStream.Read(data, offset, data.Length - offset)
+                            offset += read
+                        Loop While read > 0 AndAlso offset < data.Length
+                        ' If the stream ends early, this returns False without logging anything.
+                        Return (offset = data.Length)
+                    End Using
                 Finally
                     DisposeClient(client)
                 End Try

@@ -116,28 +116,32 @@ Partial Public Class HeadOfficeComms
         Dim b() As Byte
         Dim response As Boolean
 
-        Dim TCommsObj As SolutionComms.CComms = CType(TermComms, SolutionComms.CComms)
-        Dim connection As SolutionComms.CommsConnection = _CommsManager.Connect(TCommsObj.Address, TCommsObj.Port)
-        b = _CertStore.GetCertificate(False)
-
-        ' Defaults to True, so the retry delay applies only when verification ran and failed.
-        response = True
-
+        ' The terminal slot is released however this ends, even when connecting, sending or
+        ' verifying throws.
         Try
-            If connection.Status = ConnectionStatus.AwaitingCertificate AndAlso _CommsManager.SendData(connection, 0, b.Length, b, 0) Then
-                response = VerifyCertificateResponse(connection, b)
+            Dim TCommsObj As SolutionComms.CComms = CType(TermComms, SolutionComms.CComms)
+            Dim connection As SolutionComms.CommsConnection = _CommsManager.Connect(TCommsObj.Address, TCommsObj.Port)
+            b = _CertStore.GetCertificate(False)
+
+            ' Defaults to True, so the retry delay applies only when verification ran and failed.
+            response = True
+
+            Try
+                If connection.Status = ConnectionStatus.AwaitingCertificate AndAlso _CommsManager.SendData(connection, 0, b.Length, b, 0) Then
+                    response = VerifyCertificateResponse(connection, b)
+                End If
+            Finally
+                _CertStore.Clear(b)
+                connection.Close()
+            End Try
+
+            If Not response Then
+                ' The delay comes before the semaphore release, so the slot stays held during it.
+                Logger.Sleep(_Settings.RetryDelay)
             End If
         Finally
-            _CertStore.Clear(b)
-            connection.Close()
+            _CommsManager.TerminalSemaphore.Release()
         End Try
-
-        If Not response Then
-            ' The delay comes before the semaphore release, so the slot stays held during it.
-            Logger.Sleep(_Settings.RetryDelay)
-        End If
-
-        _CommsManager.TerminalSemaphore.Release()
 
     End Sub
 

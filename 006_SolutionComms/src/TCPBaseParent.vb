@@ -145,6 +145,7 @@ Public MustInherit Class TCPBaseParent
             End While
         Catch ex As Exception
             pSettings.ErrorLog.LogError(ex)
+            Return False
         End Try
         Return True
     End Function

@@ -237,9 +237,9 @@ Public Class TCPBaseParentTests
         Assert.Equal(New Byte() {0, 0, 0, 0, 1, 2, 3, 0, 0, 0, 7, 8, 0, 0, 0, 0}, data)
         Assert.Equal(New Byte() {0, 0, 0, 0, 1, 1, 1, 0, 0, 0, 1, 1, 0, 0, 0, 0}, map)
 
-        ' A length past the end of the data is logged, not thrown.
+        ' A length past the end of the data is logged and reported as a failure, not thrown.
         packet(15) = 200
-        Assert.True(parent.UnpackBlocks(packet, map, data))
+        Assert.False(parent.UnpackBlocks(packet, map, data))
         Assert.Contains("ArgumentException", LogText("TCPBaseParentTests"))
     End Sub
 End Class
