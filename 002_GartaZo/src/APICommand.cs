@@ -25,7 +25,8 @@ namespace GartaZo
         }
 
         /// <summary>
-        /// Every command defined in APICommands passes false for isSecure.
+        /// Of the commands defined in APICommands, only LOGIN, which carries the password, passes
+        /// true for isSecure; the others go secure when they carry the session token.
         /// </summary>
         public APICommand(string cmdPath, bool isSecure)
         {

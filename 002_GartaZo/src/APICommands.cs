@@ -8,7 +8,7 @@ namespace GartaZo
     {
         // Authentication Commands
           
-        public static readonly APICommand LOGIN = new APICommand("Authentication/Login.ashx", false);
+        public static readonly APICommand LOGIN = new APICommand("Authentication/Login.ashx", true);
         public static readonly APICommand LOGOUT = new APICommand("Authentication/Logout.ashx", false);
 
         // IMFS Commands

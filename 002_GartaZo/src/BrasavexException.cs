@@ -30,8 +30,9 @@ namespace GartaZo
 		internal BrasavexException(System.Web.Services.Protocols.SoapException ex)
             : base(ex.Message, ex)
         {
-			// Expects the SOAP detail's first child to hold a code node, then a message node.
-			XmlNode xn = ex.Detail.ChildNodes[0];
+			// Expects the SOAP detail's first child to hold a code node, then a message node. With no
+			// detail, xn is null and the fallback below applies.
+			XmlNode xn = ex.Detail?.ChildNodes[0];
 			// A detail of the wrong shape falls back to code -1 and the SOAP message instead of
 			// failing the conversion.
 			try

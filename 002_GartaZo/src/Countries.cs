@@ -8,8 +8,8 @@ namespace GartaZo
     public enum Countries
     {
         /// <summary>
-        /// Values are not contiguous. 2–6 are unused, and UnitedArabEmirates = 7 numbers the run
-        /// through Andorra = 17.
+        /// Values are not contiguous. 2–6 are unused, UnitedArabEmirates = 7 numbers the run
+        /// through Antarctica = 15, 16 is unused, and Andorra = 17.
         /// </summary>
         UnitedStates = 1,
         UnitedArabEmirates = 7,
@@ -26,7 +26,7 @@ namespace GartaZo
         NetherlandsAntilles,
         Angola,
         Antarctica,
-        Andorra,
+        Andorra = 17,
         /// <summary>
         /// 18–25 are unused. From here each member counts up by one, through
         /// UnitedStatesMinorOutlyingIslands = 242.

@@ -421,8 +421,9 @@ namespace GartaZo
         public void TranscodeAudio(AudioTranscodingOptions[] options, string newDestinationPath, TranscodingFormat targetFormat, string callbackURL)
         {
             //Appends the extension os the File type to the new Destination file name ans changes if if there is an existing extension
+            // A dot before the last '/' belongs to a folder name, not to an extension.
             int index = newDestinationPath.LastIndexOf(".");
-            if (index == -1)
+            if (index == -1 || index < newDestinationPath.LastIndexOf('/'))
             {
                 newDestinationPath = newDestinationPath + "." + targetFormat.Extension;
             }
@@ -499,8 +500,9 @@ namespace GartaZo
         public void TranscodeVideo(VideoTranscodingOptions[] options, string newDestinationPath, TranscodingFormat targetFormat, string callbackURL)
         {
             //Appends the extension os the File type to the new Destination file name ans changes if if there is an existing extension
+            // A dot before the last '/' belongs to a folder name, not to an extension.
             int index = newDestinationPath.LastIndexOf(".");
-            if (index == -1)
+            if (index == -1 || index < newDestinationPath.LastIndexOf('/'))
             {
                 newDestinationPath = newDestinationPath + "." + targetFormat.Extension;
             }

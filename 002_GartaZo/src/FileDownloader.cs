@@ -86,8 +86,7 @@ namespace GartaZo
             catch
             {
                 // Any failure removes the partial file. Errors from the deletion itself are
-                // ignored, and the download exception is not passed on, so the caller gets a
-                // normal return.
+                // ignored, and the download exception is passed on to the caller.
                 try
                 {
                     FileInfo finfo = new FileInfo(fullFilePath);
@@ -96,7 +95,7 @@ namespace GartaZo
                 catch
                 {
                 }
-                // swallow this exception
+                throw;
             }
         }
         /// <summary>
@@ -107,8 +106,8 @@ namespace GartaZo
         /// <param name="writeStream">The stream to write the downloaded data to.</param>
         public void DownloadToStream(string path, Stream writeStream)
         {
-            // The flag is cleared only at the end of a successful download. An exception leaves it
-            // true, so later calls on this instance throw.
+            // The flag is cleared when the download ends, also by an exception, so this instance
+            // can take the next download.
             if (this.isDownloadInProgress)
             {
                 throw new SDKException("A file is already being downloaded.");
@@ -116,30 +115,41 @@ namespace GartaZo
             this.isDownloadInProgress = true;
             this.bytesDownloaded = 0L;
 
-            string locator = Utilities.MakeAbsolutePath(accountLogin.AppName, accountLogin.Username, path);
-            using (WebClient client = new WebClient())
+            try
             {
-
-                // obtain file download link
-                string[] originalPaths = new string[] { locator };
-                // Only one path is requested, so only the first link is used.
-                string linkResult = Utilities.GetFileDownloadLinks(this.accountLogin, originalPaths, DOWNLOAD_LINK_EXPIRATION_DEFAULT, null, hProxy)[0];
-                using (Stream readStream = client.OpenRead(linkResult))
+                string locator = Utilities.MakeAbsolutePath(accountLogin.AppName, accountLogin.Username, path);
+                using (WebClient client = new WebClient())
                 {
-                    // A missing Content-Length header makes long.Parse throw before any bytes are
-                    // copied.
-                    this.sizeBytes = long.Parse(client.ResponseHeaders["Content-Length"]);
-                    int bytesRead = 0;
-
-                    byte[] buffer = new byte[2048];
-                    while ((bytesRead = readStream.Read(buffer, 0, buffer.Length)) > 0)
+                    // The caller's proxy, where one is given; otherwise the default proxy stays.
+                    if (hProxy != null)
                     {
-                        writeStream.Write(buffer, 0, bytesRead);
-                        this.bytesDownloaded += (long)bytesRead;
+                        client.Proxy = hProxy;
+                    }
+
+                    // obtain file download link
+                    string[] originalPaths = new string[] { locator };
+                    // Only one path is requested, so only the first link is used.
+                    string linkResult = Utilities.GetFileDownloadLinks(this.accountLogin, originalPaths, DOWNLOAD_LINK_EXPIRATION_DEFAULT, null, hProxy)[0];
+                    using (Stream readStream = client.OpenRead(linkResult))
+                    {
+                        // A reply with no Content-Length header (chunked) leaves the size at 0, so the
+                        // percentage stays 0 while the bytes are copied.
+                        long.TryParse(client.ResponseHeaders["Content-Length"], out this.sizeBytes);
+                        int bytesRead = 0;
+
+                        byte[] buffer = new byte[2048];
+                        while ((bytesRead = readStream.Read(buffer, 0, buffer.Length)) > 0)
+                        {
+                            writeStream.Write(buffer, 0, bytesRead);
+                            this.bytesDownloaded += (long)bytesRead;
+                        }
                     }
                 }
             }
-            this.isDownloadInProgress = false;
+            finally
+            {
+                this.isDownloadInProgress = false;
+            }
         }
     }
 }

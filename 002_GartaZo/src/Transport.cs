@@ -83,9 +83,10 @@ namespace GartaZo
                 //***Create Url
                 UriBuilder uri = new UriBuilder(REST_API_URL + apiCommand.CmdPath);
 
-                // The scheme is switched only for secure commands; otherwise UriBuilder keeps the
-                // scheme it parsed from the base string.
-                if (apiCommand.IsSecure)
+                // The scheme is switched for secure commands and for every call that carries the
+                // session token, so the token never goes over plain HTTP; otherwise UriBuilder keeps
+                // the scheme it parsed from the base string.
+                if (apiCommand.IsSecure || accountLogin != null)
                 {
                     uri.Scheme = "HTTPS";
                 } 
@@ -113,16 +114,16 @@ namespace GartaZo
                 webRequest.ContentLength = binRequestParams.Length;
 
                 //***Push the parameters
-                Stream newStream = webRequest.GetRequestStream();
-                newStream.Write(binRequestParams, 0, binRequestParams.Length);
-                newStream.Close();
+                using (Stream newStream = webRequest.GetRequestStream())
+                {
+                    newStream.Write(binRequestParams, 0, binRequestParams.Length);
+                }
 
                 //***Retrieves the response
                 WebResponse webResponse = webRequest.GetResponse();
 
-                // The reply is decoded as ASCII, so any non-ASCII bytes in the XML are not read as
-                // their original characters.
-                using (StreamReader responseStream = new StreamReader(webResponse.GetResponseStream(), Encoding.ASCII))
+                // The reply is decoded as UTF-8, so non-ASCII characters in the XML are read as sent.
+                using (StreamReader responseStream = new StreamReader(webResponse.GetResponseStream(), Encoding.UTF8))
                 {
                     //***Loads the response into a reusable XML format
                     responseXmlDoc.Load(responseStream);

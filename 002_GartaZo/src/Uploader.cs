@@ -121,7 +121,8 @@ namespace GartaZo
         public void UploadFile(string szFileName, byte[] aBuffer)
         {
             // Each Uploader takes one upload. The flag stays true after success, so a second call
-            // throws. It is cleared only when the server returns a non-OK code.
+            // throws. It is cleared when the service answers with an error code, so the same
+            // uploader may try again.
             if (hasUploadBegun)
             {
                 throw new SDKException("Download is already in progress.");
@@ -138,10 +139,10 @@ namespace GartaZo
                 this.totalUploadFileSize += aBuffer.Length;
                 this.PerformUpload(szFileName, aBuffer);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
                 this.isUploadDone = true;
-                this.hasUploadBegun = true;
+                this.hasUploadBegun = !(ex is BrasavexException);
                 throw;
             }
         }
@@ -209,23 +210,24 @@ namespace GartaZo
             httpWReq.ContentLength = aBuffer.Length + aFileHeader.Length + (bBoundary.Length * 2) + 2;
 
             //get a stream, which will be sent as part of the HTTP Request.
-            Stream hStream = httpWReq.GetRequestStream();
+            using (Stream hStream = httpWReq.GetRequestStream())
+            {
+                //send the pieces
+                hStream.Write(bBoundary, 0, bBoundary.Length);
+                hStream.Write(aFileHeader, 0, aFileHeader.Length);
 
-            //send the pieces
-            hStream.Write(bBoundary, 0, bBoundary.Length);
-            hStream.Write(aFileHeader, 0, aFileHeader.Length);
+                // The file bytes must follow the header directly, with no extra CRLF, or the count
+                // above is wrong.
+                hStream.Write(aBuffer, 0, aBuffer.Length);
+                hStream.Flush();
+                // The final boundary needs the trailing "--" so the server knows the multipart body
+                // has ended.
+                bBoundary = System.Text.Encoding.ASCII.GetBytes("\r\n--" + boundary + "--\r\n");
 
-            // The file bytes must follow the header directly, with no extra CRLF, or the count
-            // above is wrong.
-            hStream.Write(aBuffer, 0, aBuffer.Length);
-            hStream.Flush();
-            // The final boundary needs the trailing "--" so the server knows the multipart body
-            // has ended.
-            bBoundary = System.Text.Encoding.ASCII.GetBytes("\r\n--" + boundary + "--\r\n");
-
-            //Close out boundary content
-            hStream.Write(bBoundary, 0, bBoundary.Length);
-            hStream.Close();
+                //Close out boundary content
+                hStream.Write(bBoundary, 0, bBoundary.Length);
+                hStream.Close();
+            }
 
             //Build a new xml document from the response.
             XmlDocument doc = new XmlDocument();
@@ -233,9 +235,8 @@ namespace GartaZo
             // get response
             WebResponse resp = httpWReq.GetResponse();
 
-            // The response is decoded as ASCII, so any non-ASCII text in the reply XML is not
-            // kept.
-            using (StreamReader ioStream = new StreamReader(resp.GetResponseStream(), System.Text.Encoding.ASCII))
+            // The response is decoded as UTF-8, so non-ASCII text in the reply XML is kept.
+            using (StreamReader ioStream = new StreamReader(resp.GetResponseStream(), System.Text.Encoding.UTF8))
             {
                 doc.Load(ioStream);
             }

@@ -1,18 +1,25 @@
 // Stand-in for the hosted file service that the GartaZo SDK (002_GartaZo) talks to; it is not that
 // service. It listens on loopback only: the SDK's commands reach it through the caller's proxy
-// setting (http, port "Port"), download links and download nodes are served on the same port, and
-// the upload node is https on "UploadPort" with a self-signed certificate made at start.
+// setting (port "Port"), download links (named after the host a command was sent to, so they too
+// are reached through the proxy) and download nodes are served on the same port, and the upload
+// node is https on "UploadPort" with a self-signed certificate made at start. A command sent
+// over https comes as a proxy's CONNECT on "Port", which is joined to "UploadPort"; a session token
+// or password sent over plain http is refused, as the service requires SSL for them.
 // Accounts, folders, files, metadata, tags, hosted items and links live in memory, and every reply
 // is made from that store. Resize, rotate/flip and transcode copy the source to the destination:
 // there is no image or media engine here. POST /stub/ExpireSessions ends every session, so that a
 // test can see the SDK log in again.
+using System.Buffers;
+using System.IO.Pipelines;
 using System.Net;
+using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Xml;
 using System.Xml.Linq;
+using Microsoft.AspNetCore.Connections;
 using Microsoft.Extensions.Primitives;
 
 var builder = WebApplication.CreateBuilder(new WebApplicationOptions { Args = args, ContentRootPath = AppContext.BaseDirectory });
@@ -21,7 +28,7 @@ var store = new Store(settings.GetValue<int>("Port"), settings.GetValue<int>("Up
 store.AddAccount(new Account(settings["AppKey"], settings["AppName"], settings["UserName"], settings["Password"], null));
 builder.WebHost.ConfigureKestrel(kestrel =>
 {
-    kestrel.Listen(IPAddress.Loopback, store.Port);
+    kestrel.Listen(IPAddress.Loopback, store.Port, listen => listen.Use(next => connection => store.Tunnel(connection, next)));
     kestrel.Listen(IPAddress.Loopback, store.UploadPort, listen => listen.UseHttps(Store.MakeCertificate()));
 });
 var app = builder.Build();
@@ -83,8 +90,8 @@ record Located(Account Owner, string[] Segments, Item Item)
     public string Relative => string.Join("/", Segments);
 }
 
-/// <summary>One command: its form, the session's account and, for a sideload, the fetched bytes.</summary>
-record Call(IFormCollection Form, Account Session, byte[] Fetched)
+/// <summary>One command: its form, the session's account, for a sideload the fetched bytes, and the host it was sent to.</summary>
+record Call(IFormCollection Form, Account Session, byte[] Fetched, string Host)
 {
     public string Need(string key)
     {
@@ -102,7 +109,7 @@ record Call(IFormCollection Form, Account Session, byte[] Fetched)
     public StringValues All(string key) => Form[key];
 
     /// <summary>A call with no form, made by the store itself for an account.</summary>
-    public static Call For(Account account) => new(new FormCollection(null), account, null);
+    public static Call For(Account account) => new(new FormCollection(null), account, null, null);
 }
 
 class Store
@@ -124,12 +131,14 @@ class Store
     readonly Dictionary<string, Account> uploadTokens = new();
     readonly Dictionary<string, (Account Owner, string[] Segments, DateTime Expires, string RestrictedIP)> links = new();
     readonly Dictionary<string, Func<Call, object>> commands;
-    static readonly HttpClient fetcher = new();
+    readonly HttpClient fetcher;
 
     public Store(int port, int uploadPort)
     {
         Port = port;
         UploadPort = uploadPort;
+        // A sideload of one of this stand-in's own links goes through it, as the SDK's download does.
+        fetcher = new(new HttpClientHandler { Proxy = new WebProxy("http://127.0.0.1:" + port) });
         commands = new()
         {
             ["Authentication/Login.ashx"] = Login,
@@ -194,7 +203,7 @@ class Store
     public async Task Handle(HttpContext context)
     {
         string path = context.Request.Path.Value ?? "";
-        if (context.Connection.LocalPort == UploadPort)
+        if (context.Connection.LocalPort == UploadPort && !path.StartsWith(Prefix))
         {
             await Reply(context, path == "/Upload.ashx" ? await Upload(context) : Error(160, "Unsupported operation."));
         }
@@ -210,8 +219,8 @@ class Store
         {
             byte[] data;
             lock (this) data = path.StartsWith("/dl/") ? LinkData(context, path.Substring(4)) : path.StartsWith("/node/") ? NodeData(path.Substring(6)) : null;
+            // A file is streamed, chunked with no length, as a file server sends it.
             context.Response.StatusCode = data == null ? 404 : 200;
-            context.Response.ContentLength = data?.Length ?? 0;
             if (data != null) await context.Response.Body.WriteAsync(data);
         }
     }
@@ -221,32 +230,60 @@ class Store
 
     static async Task Reply(HttpContext context, XElement response)
     {
-        context.Response.ContentType = "text/xml";
-        // ASCII, as the SDK reads replies: each character outside it goes out as a character reference.
-        var body = new MemoryStream();
-        using (var writer = XmlWriter.Create(body, new XmlWriterSettings { Encoding = Encoding.ASCII, OmitXmlDeclaration = true }))
-            response.Save(writer);
-        await context.Response.Body.WriteAsync(body.ToArray());
+        context.Response.ContentType = "text/xml; charset=utf-8";
+        await context.Response.WriteAsync(response.ToString(SaveOptions.DisableFormatting));
+    }
+
+    /// <summary>
+    /// A proxy's CONNECT, as the SDK sends for an https call through its proxy, is answered and
+    /// joined to this stand-in's https port; any other connection goes on as http.
+    /// </summary>
+    public async Task Tunnel(ConnectionContext connection, ConnectionDelegate next)
+    {
+        var input = connection.Transport.Input;
+        var read = await input.ReadAsync();
+        var reader = new SequenceReader<byte>(read.Buffer);
+        if (!reader.IsNext("CONNECT "u8))
+        {
+            input.AdvanceTo(read.Buffer.Start);
+            await next(connection);
+            return;
+        }
+        while (!reader.TryReadTo(out ReadOnlySequence<byte> _, "\r\n\r\n"u8))
+        {
+            if (read.IsCompleted) return;
+            input.AdvanceTo(read.Buffer.Start, read.Buffer.End);
+            read = await input.ReadAsync();
+            reader = new SequenceReader<byte>(read.Buffer);
+        }
+        input.AdvanceTo(reader.Position);
+        await connection.Transport.Output.WriteAsync("HTTP/1.1 200 Connection established\r\n\r\n"u8.ToArray());
+        using var upstream = new TcpClient();
+        await upstream.ConnectAsync(IPAddress.Loopback, UploadPort);
+        var stream = upstream.GetStream();
+        await Task.WhenAny(input.AsStream().CopyToAsync(stream), stream.CopyToAsync(connection.Transport.Output.AsStream()));
     }
 
     async Task<XElement> Command(HttpContext context, string name)
     {
         var form = context.Request.HasFormContentType ? await context.Request.ReadFormAsync() : new FormCollection(null);
         // Fetched before the store is locked, since the URL may be one of this stand-in's own links.
-        byte[] fetched = name == "IMFS/Sideload.ashx" ? await Fetch(form["targetURL"]) : null;
+        byte[] fetched = name == "IMFS/Sideload.ashx" ? await Fetch(form["targetURL"], context.Request.Host.Host) : null;
         try
         {
             lock (this)
             {
                 if (!commands.TryGetValue(name, out var command)) throw new ServiceError(160, "Unsupported operation.");
                 Account session = null;
+                if (!context.Request.IsHttps && (form.ContainsKey("sessionToken") || form.ContainsKey("password")))
+                    throw new ServiceError(90002, "SSL is required.");
                 if (!name.StartsWith("Authentication/"))
                 {
                     string token = form["sessionToken"];
                     if (string.IsNullOrEmpty(token)) throw new ServiceError(100, "A required parameter is missing: sessionToken");
                     if (!sessions.TryGetValue(token, out session)) throw new ServiceError(80006, "The session was not found.");
                 }
-                return new XElement("Response", new XElement("ResponseCode", 0), command(new Call(form, session, fetched)));
+                return new XElement("Response", new XElement("ResponseCode", 0), command(new Call(form, session, fetched, context.Request.Host.Value)));
             }
         }
         catch (ServiceError error)
@@ -255,9 +292,9 @@ class Store
         }
     }
 
-    static async Task<byte[]> Fetch(string url)
+    async Task<byte[]> Fetch(string url, string host)
     {
-        if (!Uri.TryCreate(url, UriKind.Absolute, out var uri) || !uri.IsLoopback || (uri.Scheme != "http" && uri.Scheme != "https")) return null;
+        if (!Uri.TryCreate(url, UriKind.Absolute, out var uri) || !(uri.IsLoopback || uri.Host == host) || (uri.Scheme != "http" && uri.Scheme != "https")) return null;
         try
         {
             return await fetcher.GetByteArrayAsync(uri);
@@ -504,7 +541,7 @@ class Store
             var file = FindFile(call, path);
             string token = Guid.NewGuid().ToString("N");
             links[token] = (file.Owner, file.Segments, DateTime.Now.AddSeconds(expiration), call.Form["restrictedIP"]);
-            return new XElement("Download", new XElement("DownloadURL", "http://127.0.0.1:" + Port + "/dl/" + token));
+            return new XElement("Download", new XElement("DownloadURL", "http://" + call.Host + "/dl/" + token));
         }).ToList();
     }
 

@@ -159,10 +159,26 @@ public class GartaZoTests
         Assert.True(uploader.IsUploadDone);
         Assert.Equal(100, uploader.GetPercentageUploaded());
         Assert.Throws<SDKException>(() => uploader.UploadFile("again.bin", contents));
+        // After the service answers with an error code, the same uploader may try again.
+        Uploader early = session.GetFileUploader(top + "/later");
+        AssertCode(ResponseCode.FolderNotFound, () => early.UploadFile("data.bin", contents));
+        session.GetRootFolder(1, 10, FolderSortCode.Name, false).CreateFolders(new[] { top + "/later" });
+        early.UploadFile("data.bin", contents);
+        Assert.True(early.IsUploadDone);
 
+        // The file itself comes through the session's proxy too, not the machine's default one.
         var stream = new MemoryStream();
         FileDownloader downloader = session.GetFileDownloader();
-        downloader.DownloadToStream(top + "/data.bin", stream);
+        IWebProxy defaultProxy = WebRequest.DefaultWebProxy;
+        WebRequest.DefaultWebProxy = new WebProxy("http://127.0.0.1:1");
+        try
+        {
+            downloader.DownloadToStream(top + "/data.bin", stream);
+        }
+        finally
+        {
+            WebRequest.DefaultWebProxy = defaultProxy;
+        }
         Assert.Equal(contents, stream.ToArray());
         string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Unique("download"))).FullName;
         session.GetFileDownloader().DownloadToLocalFile(top + "/data.bin", folder, false);
@@ -177,12 +193,18 @@ public class GartaZoTests
         file.DownloadToLocalFile(local, true);
         Assert.Equal(contents, System.IO.File.ReadAllBytes(local));
 
-        using (var client = new WebClient())
+        using (var client = new WebClient { Proxy = standIn.Proxy })
         {
             Assert.Equal(contents, client.DownloadData(file.GetDownloadURL()));
             Assert.Throws<WebException>(() => client.DownloadData(file.GetDownloadURL(60, "127.0.0.2")));
         }
-        AssertCode(ResponseCode.FileNotFound, () => session.GetFileDownloader().DownloadToStream(top + "/none.bin", new MemoryStream()));
+        // A failed download is reported, leaves no local file, and frees the downloader for the next one.
+        AssertCode(ResponseCode.FileNotFound, () => downloader.DownloadToStream(top + "/none.bin", new MemoryStream()));
+        AssertCode(ResponseCode.FileNotFound, () => downloader.DownloadToLocalFile(top + "/none.bin", folder, false));
+        Assert.False(System.IO.File.Exists(Path.Combine(folder, "none.bin")));
+        stream = new MemoryStream();
+        downloader.DownloadToStream(top + "/data.bin", stream);
+        Assert.Equal(contents, stream.ToArray());
     }
 
     [Fact]
@@ -264,13 +286,14 @@ public class GartaZoTests
     public void AccountInfoLimitsAndUsage()
     {
         Session session = standIn.Login();
-        session.SetAccountInfo("Ann", "Lee", "Q", "555-0100", "ann@example.com", EmailFormat.HTML, "1 Road", null, "Town", "ST", Countries.UnitedArabEmirates, "12345");
+        session.SetAccountInfo("Ann", "Lee", "Q", "555-0100", "ann@example.com", EmailFormat.HTML, "1 Road", null, "Town", "ST", Countries.Andorra, "12345");
         AccountInfo info = session.GetAccountInfo();
         Assert.Equal(StandIn.UserName, info.UserName);
         ContactInfo contact = info.ContactInfo;
         Assert.Equal(new[] { "Ann", "Lee", "Q", "ann@example.com", "", "Town" }, new[] { contact.FirstName, contact.LastName, contact.MiddleInitial, contact.EmailAddress, contact.AddressLine2, contact.City });
         Assert.Equal(EmailFormat.HTML, contact.EmailFormat);
-        Assert.Equal(Countries.UnitedArabEmirates, contact.Country);
+        Assert.Equal(Countries.Andorra, contact.Country);
+        Assert.Equal(17, (int)contact.Country);
 
         Assert.Empty(session.GetAccountLimits());
         long before = session.GetAccountUsage().Single(u => u.FeatureName == "StorageAmount").TotalUsageAmount;
@@ -340,7 +363,7 @@ public class GartaZoTests
     public void ImagesAndTranscoding()
     {
         Session session = standIn.Login();
-        string top = NewFolder(session, "media");
+        string top = NewFolder(session, "media", "v1.0");
         File image = Upload(session, top, "photo.jpg", data);
         image.ResizeImage("small.jpg", 10, 10);
         image.RotateFlipImage("turned.jpg", RotateType.Rotate90, FlipType.FlipHorizontal);
@@ -351,8 +374,14 @@ public class GartaZoTests
         File clip = Upload(session, top, "clip.avi", data);
         clip.TranscodeVideo("clip", new[] { new VideoTranscodingOptions(VideoTranscodingOptionList.scale, "320x240") }, new TranscodingFormat("mp4"), null);
 
+        // A name with no extension gets the format's, also in a folder whose name holds a dot.
+        Folder dotted = Open(session, top + "/v1.0");
+        sound.TranscodeAudio("song", dotted, new AudioTranscodingOptions[0], new TranscodingFormat("mp3"), null);
+        clip.TranscodeVideo("clip", dotted, new VideoTranscodingOptions[0], new TranscodingFormat("mp4"), null);
+
         Folder folder = Open(session, top);
         Assert.Equal(new[] { "clip.avi", "clip.mp4", "photo.jpg", "small.jpg", "song.mp3", "song.wav", "turned.jpg" }, Names(folder.Files));
+        Assert.Equal(new[] { "clip.mp4", "song.mp3" }, Names(Open(session, top + "/v1.0").Files));
     }
 
     [Fact]
