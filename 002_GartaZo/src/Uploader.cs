@@ -182,6 +182,11 @@ namespace GartaZo
             String boundary = "----------------------------" + DateTime.Now.Ticks.ToString("x");
 
             HttpWebRequest httpWReq = (HttpWebRequest) System.Net.WebRequest.Create(uploadUrl);
+            // The caller's proxy, where one is given; otherwise the default proxy stays.
+            if (hProxy != null)
+            {
+                httpWReq.Proxy = hProxy;
+            }
             httpWReq.ContentType = "multipart/form-data; boundary=" + boundary;
 
             httpWReq.Method = "POST";
