@@ -35,12 +35,14 @@ Public Class UtilityTests
         Assert.Equal(hex, Utility.ComputeSha512Hex("abc"))
         Assert.Equal(SHA512.Create.ComputeHash(abc), Utility.HexToBytes(hex))
 
-        ' The shared hashers give every thread its own right digest.
-        Parallel.For(0, 2000, Sub(i)
-                                  Dim bytes = BitConverter.GetBytes(i)
-                                  Assert.Equal(MD5.Create.ComputeHash(bytes), Utility.ComputeMd5(bytes))
-                                  Assert.Equal(SHA512.Create.ComputeHash(bytes), Utility.HexToBytes(Utility.ComputeSha512Hex(bytes)))
-                              End Sub)
+        ' The shared hashers give every thread its own right digest; the expected ones are made first.
+        Dim inputs = Enumerable.Range(0, 2000).Select(Function(i) BitConverter.GetBytes(i)).ToArray
+        Dim md5s = inputs.Select(Function(bytes) MD5.Create.ComputeHash(bytes)).ToArray
+        Dim sha512s = inputs.Select(Function(bytes) SHA512.Create.ComputeHash(bytes)).ToArray
+        Parallel.For(0, inputs.Length, Sub(i)
+                                           Assert.Equal(md5s(i), Utility.ComputeMd5(inputs(i)))
+                                           Assert.Equal(sha512s(i), Utility.HexToBytes(Utility.ComputeSha512Hex(inputs(i))))
+                                       End Sub)
     End Sub
 
     <Fact>
