@@ -1,4 +1,4 @@
-// Stand-in for the hosted file service that the GartaZo SDK (002_GartaZo) talks to; it is not that
+// Stand-in for the hosted file service that the GartaZo SDK (src/GartaZo) talks to; it is not that
 // service. It listens on loopback only: the SDK's commands reach it through the caller's proxy
 // setting (port "Port"), download links (named after the host a command was sent to, so they too
 // are reached through the proxy) and download nodes are served on the same port, and the upload
