@@ -3,11 +3,11 @@
 ''' implements for containers and the objects in them.
 ''' </summary>
 Public MustInherit Class CloudStorageProvider
-    Protected _helper As Common.Logger
+    Protected _logger As Common.Logger
     Private _settings As Hashtable
 
-    Public Sub New(ByVal helper As Common.Logger, ByVal cloudSettings As Hashtable)
-        _helper = helper
+    Public Sub New(ByVal logger As Common.Logger, ByVal cloudSettings As Hashtable)
+        _logger = logger
         _settings = cloudSettings
     End Sub
 

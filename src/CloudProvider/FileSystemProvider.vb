@@ -8,8 +8,8 @@ Public Class FileSystemProvider
 
     Private _strFileSystemRoot As String = ""
 
-    Public Sub New(ByVal _helper As Common.Logger, ByVal cloudSettings As Hashtable)
-        MyBase.New(_helper, cloudSettings)
+    Public Sub New(ByVal logger As Common.Logger, ByVal cloudSettings As Hashtable)
+        MyBase.New(logger, cloudSettings)
 
         ' If the setting lookup throws, the root stays empty.
         Try
@@ -60,7 +60,7 @@ Public Class FileSystemProvider
             File.WriteAllBytes(ResolveObjectPath(objName), data)
             Return True
         Catch ex As Exception
-            _helper.WriteError(ex)
+            _logger.WriteError(ex)
         End Try
         Return False
     End Function
@@ -71,7 +71,7 @@ Public Class FileSystemProvider
             File.Delete(ResolveObjectPath(objName))
             Return True
         Catch ex As Exception
-            _helper.WriteError(ex)
+            _logger.WriteError(ex)
         End Try
         Return False
     End Function
@@ -86,7 +86,7 @@ Public Class FileSystemProvider
             Return True
         Catch ex As Exception
             ' When silent, failures are not logged, and data is left unchanged.
-            If Not silent Then _helper.WriteLog(Encoding.ASCII.GetString(New Byte() {68, 111, 119, 110, 108, 111, 97, 100, 32, 102, 97, 105, 108, 101, 100, 32}) + objName + Encoding.ASCII.GetString(New Byte() {32}) + ex.Message)
+            If Not silent Then _logger.WriteLog(Encoding.ASCII.GetString(New Byte() {68, 111, 119, 110, 108, 111, 97, 100, 32, 102, 97, 105, 108, 101, 100, 32}) + objName + Encoding.ASCII.GetString(New Byte() {32}) + ex.Message)
         End Try
         Return False
     End Function
@@ -111,7 +111,7 @@ Public Class FileSystemProvider
 
             Return True
         Catch ex As Exception
-            _helper.WriteError(ex)
+            _logger.WriteError(ex)
         End Try
 
         Return False

@@ -12,7 +12,6 @@ Public Class WebDavProvider
 
 #Region "sealed class Methods"
     Public Sub New(ByVal connection As SolutionComms.ConnectionSettings, ByVal requestProxy As WebProxy)
-        connectionSettings = Nothing
         connectionSettings = connection
         proxy = requestProxy
     End Sub
@@ -41,20 +40,19 @@ Public Class WebDavProvider
         Dim documentStr As New StringBuilder
         Dim postParams As IDictionary(Of String, String) = New Dictionary(Of String, String)
         Dim payloadData As Byte() = Nothing
-        Dim payloadLength As Integer = 0
-        Dim rootfolderID As String
+        Dim responseCode As Integer = 0
+        Dim folderUri As String
 
-        rootfolderID = Me.BuildRequestUri(path, False)
+        folderUri = Me.BuildRequestUri(path, False)
 
         ' The list is cleared before the request, so a failed call leaves it empty rather than
         ' stale.
         items.Clear()
         postParams.Add(System.Text.Encoding.UTF8.GetString(New Byte() {68, 101, 112, 116, 104}), System.Text.Encoding.UTF8.GetString(New Byte() {49}))
         documentStr.Append(System.Text.Encoding.UTF8.GetString(New Byte() {60, 63, 120, 109, 108, 32, 118, 101, 114, 115, 105, 111, 110, 61, 34, 49, 46, 48, 34, 32, 101, 110, 99, 111, 100, 105, 110, 103, 61, 34, 117, 116, 102, 45, 56, 34, 32, 63, 62, 60, 112, 114, 111, 112, 102, 105, 110, 100, 32, 120, 109, 108, 110, 115, 61, 34, 68, 65, 86, 58, 34, 62, 60, 112, 114, 111, 112, 110, 97, 109, 101, 47, 62, 60, 47, 112, 114, 111, 112, 102, 105, 110, 100, 62}))
-        ' PerformRequest writes the HTTP status code into payloadLength, not a length. Only
-        ' 207 counts as a successful listing; any other status returns False with items left
+        ' Only 207 counts as a successful listing; any other status returns False with items left
         ' empty.
-        If (Me.PerformRequest(rootfolderID, System.Text.Encoding.UTF8.GetString(New Byte() {80, 82, 79, 80, 70, 73, 78, 68}), postParams, System.Text.Encoding.UTF8.GetBytes(documentStr.ToString), payloadData, payloadLength, False) = True AndAlso payloadLength = 207) Then
+        If (Me.PerformRequest(folderUri, System.Text.Encoding.UTF8.GetString(New Byte() {80, 82, 79, 80, 70, 73, 78, 68}), postParams, System.Text.Encoding.UTF8.GetBytes(documentStr.ToString), payloadData, responseCode, False) = True AndAlso responseCode = 207) Then
 
             Dim xmlDoc As XmlDocument
             Dim mstream As System.IO.MemoryStream
@@ -64,7 +62,7 @@ Public Class WebDavProvider
             Dim nsmgr As XmlNamespaceManager
 
             'replace bad characters
-            rootfolderID = rootfolderID.Replace(System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 115, 58, 47, 47}), System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 58, 47, 47}))
+            folderUri = folderUri.Replace(System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 115, 58, 47, 47}), System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 58, 47, 47}))
 
             'load into xml object
             mstream = New System.IO.MemoryStream(payloadData)
@@ -84,14 +82,14 @@ Public Class WebDavProvider
 
                     'replace unwanted characters
                     itemHref = itemName.Replace(System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 115, 58, 47, 47}), System.Text.Encoding.UTF8.GetString(New Byte() {104, 116, 116, 112, 58, 47, 47}))
-                    ' Both rootfolderID and each href went through the same Replace
+                    ' Both folderUri and each href went through the same Replace
                     ' beforehand, so prefix stripping compares like with like. Order matters:
                     ' the form with the separator goes first. Example: href R + "/b.txt"
                     ' becomes "b.txt", while href R becomes empty and is skipped as the folder
                     ' itself.
-                    itemName = itemHref.Replace(rootfolderID & System.Text.Encoding.UTF8.GetString(New Byte() {47}), System.Text.Encoding.UTF8.GetString(New Byte() {}))
-                    itemName = itemName.Replace(rootfolderID, System.Text.Encoding.UTF8.GetString(New Byte() {}))
-                    itemName = itemName.Replace(rootfolderID.Trim("/"c), System.Text.Encoding.UTF8.GetString(New Byte() {}))
+                    itemName = itemHref.Replace(folderUri & System.Text.Encoding.UTF8.GetString(New Byte() {47}), System.Text.Encoding.UTF8.GetString(New Byte() {}))
+                    itemName = itemName.Replace(folderUri, System.Text.Encoding.UTF8.GetString(New Byte() {}))
+                    itemName = itemName.Replace(folderUri.Trim("/"c), System.Text.Encoding.UTF8.GetString(New Byte() {}))
 
                     'add to the list
                     If (itemName.Length > 0) Then items.Add(itemName.Trim("/"c)) 'because paths must not begin with root slash == '/'
@@ -113,13 +111,13 @@ Public Class WebDavProvider
     Public Function UploadFile(ByVal path As String, ByVal fileData As Byte()) As Boolean
 
         Dim payloadData As Byte() = Nothing
-        Dim payloadLength As Integer = 0
+        Dim responseCode As Integer = 0
         Dim uriString As String
 
         uriString = Me.BuildRequestUri(path, True)
         ' AndAlso binds tighter than OrElse. Any failure, or a status other than 200 or 201,
         ' returns False.
-        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {80, 85, 84}), Nothing, fileData, payloadData, payloadLength, True) = False OrElse payloadLength <> 200 AndAlso payloadLength <> 201) Then
+        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {80, 85, 84}), Nothing, fileData, payloadData, responseCode, True) = False OrElse responseCode <> 200 AndAlso responseCode <> 201) Then
             Return False
         Else
             Return True
@@ -143,11 +141,11 @@ Public Class WebDavProvider
     Public Function CreateFolder(ByVal folderPath As String) As Boolean
 
         Dim payloadData As Byte() = Nothing
-        Dim payloadLength As Integer = 0
+        Dim responseCode As Integer = 0
         Dim uriString As String
 
         uriString = Me.BuildRequestUri(folderPath, False)
-        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {77, 75, 67, 79, 76}), Nothing, Nothing, payloadData, payloadLength, False) = False OrElse payloadLength <> 200 AndAlso payloadLength <> 201) Then
+        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {77, 75, 67, 79, 76}), Nothing, Nothing, payloadData, responseCode, False) = False OrElse responseCode <> 200 AndAlso responseCode <> 201) Then
             Return False
         Else
             Return True
@@ -158,12 +156,12 @@ Public Class WebDavProvider
     Public Function DeleteItem(ByVal path As String, ByVal isFile As Boolean) As Boolean
 
         Dim payloadData As Byte() = Nothing
-        Dim payloadLength As Integer = 0
+        Dim responseCode As Integer = 0
         Dim uriString As String
 
         uriString = Me.BuildRequestUri(path, isFile)
-        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {68, 69, 76, 69, 84, 69}), Nothing, Nothing, payloadData, payloadLength, False)) Then
-            Select Case payloadLength
+        If (Me.PerformRequest(uriString, System.Text.Encoding.UTF8.GetString(New Byte() {68, 69, 76, 69, 84, 69}), Nothing, Nothing, payloadData, responseCode, False)) Then
+            Select Case responseCode
                 ' 403 and 404 count as done. PerformRequest turns those two errors from this
                 ' verb into these codes instead of failing.
                 Case 200, 204, 403, 404
@@ -177,75 +175,71 @@ Public Class WebDavProvider
 
     Private Function PerformRequest(ByVal uriString As String, ByVal verb As String, ByVal requestHeaders As System.Collections.Generic.IDictionary(Of String, String), ByVal requestData As Byte(), ByRef responseData As Byte(), ByRef responseCode As Integer, ByVal overwrite As Boolean) As Boolean
 
-        Dim azureRequest As WebRequest = WebRequest.Create(uriString)
-        azureRequest.Proxy = proxy
-        Dim azureResponse As HttpWebResponse
+        Dim request As WebRequest = WebRequest.Create(uriString)
+        request.Proxy = proxy
+        Dim response As HttpWebResponse
 
         ' A new connection group per request keeps connections from being shared between
         ' calls.
-        Dim instanceKey As New Guid()
-        instanceKey = Guid.NewGuid()
-
-        azureRequest.ConnectionGroupName = instanceKey.ToString
+        request.ConnectionGroupName = Guid.NewGuid().ToString
         ' WebRequest.Timeout is in milliseconds. The setting is passed through unscaled.
-        azureRequest.Timeout = CType(connectionSettings.Timeout, Integer)
+        request.Timeout = connectionSettings.Timeout
 
         ' Credentials are attached only when both user name and password are non-empty. Domain
         ' is optional.
         If (String.IsNullOrEmpty(connectionSettings.UserName) = False _
                 AndAlso String.IsNullOrEmpty(connectionSettings.Password) = False) Then
             If (String.IsNullOrEmpty(connectionSettings.Domain) = False) Then
-                azureRequest.Credentials() = New System.Net.NetworkCredential(connectionSettings.UserName, connectionSettings.Password, connectionSettings.Domain)
+                request.Credentials() = New System.Net.NetworkCredential(connectionSettings.UserName, connectionSettings.Password, connectionSettings.Domain)
             Else
-                azureRequest.Credentials() = New System.Net.NetworkCredential(connectionSettings.UserName, connectionSettings.Password)
+                request.Credentials() = New System.Net.NetworkCredential(connectionSettings.UserName, connectionSettings.Password)
             End If
         End If
 
-        azureRequest.Method = verb
+        request.Method = verb
 
         If (requestHeaders IsNot Nothing) Then
             For Each postHeader As String In requestHeaders.Keys
                 ' Headers.Set replaces any header already present under the same name.
-                azureRequest.Headers.Set(postHeader, requestHeaders.Item(postHeader))
+                request.Headers.Set(postHeader, requestHeaders.Item(postHeader))
             Next
         End If
 
         Try
-            azureRequest.Headers.Add(System.Text.Encoding.UTF8.GetString(New Byte() {84, 114, 97, 110, 115, 108, 97, 116, 101}), System.Text.Encoding.UTF8.GetString(New Byte() {70}))
+            request.Headers.Add(System.Text.Encoding.UTF8.GetString(New Byte() {84, 114, 97, 110, 115, 108, 97, 116, 101}), System.Text.Encoding.UTF8.GetString(New Byte() {70}))
 
             If (requestData IsNot Nothing) Then
 
                 ' The overwrite header is sent only with a body and only when the caller asks
                 ' for it. Only UploadFile does.
                 If (overwrite = True) Then
-                    azureRequest.Headers.Add(System.Text.Encoding.UTF8.GetString(New Byte() {79, 118, 101, 114, 119, 114, 105, 116, 101}), System.Text.Encoding.UTF8.GetString(New Byte() {84}))
+                    request.Headers.Add(System.Text.Encoding.UTF8.GetString(New Byte() {79, 118, 101, 114, 119, 114, 105, 116, 101}), System.Text.Encoding.UTF8.GetString(New Byte() {84}))
                 End If
 
-                azureRequest.ContentType = System.Text.Encoding.UTF8.GetString(New Byte() {97, 112, 112, 108, 105, 99, 97, 116, 105, 111, 110, 47, 111, 99, 116, 101, 116, 45, 115, 116, 114, 101, 97, 109})
+                request.ContentType = System.Text.Encoding.UTF8.GetString(New Byte() {97, 112, 112, 108, 105, 99, 97, 116, 105, 111, 110, 47, 111, 99, 116, 101, 116, 45, 115, 116, 114, 101, 97, 109})
                 ' ContentLength must be set before GetRequestStream is called.
-                azureRequest.ContentLength = requestData.Length
-                Dim azureRequestStream As System.IO.Stream = azureRequest.GetRequestStream()
-                azureRequestStream.Write(requestData, 0, requestData.Length)
-                azureRequestStream.Close()
+                request.ContentLength = requestData.Length
+                Dim requestStream As System.IO.Stream = request.GetRequestStream()
+                requestStream.Write(requestData, 0, requestData.Length)
+                requestStream.Close()
             End If
 
             ' GetResponse throws a WebException for non-success statuses, so those go to the
             ' Catch block, and responseCode is set there instead.
-            azureResponse = CType(azureRequest.GetResponse(), HttpWebResponse)
+            response = CType(request.GetResponse(), HttpWebResponse)
 
             Try
 
                 ' A declared length is read into a buffer of that size; a body of no declared
                 ' length (-1, as in a chunked reply) or of length 0 is read to its end.
-                If (azureResponse.ContentLength > 0) Then
-                    responseData = New Byte(CInt(azureResponse.ContentLength) - 1) {}
-                    Using responseStream As System.IO.Stream = azureResponse.GetResponseStream()
+                If (response.ContentLength > 0) Then
+                    responseData = New Byte(CInt(response.ContentLength) - 1) {}
+                    Using responseStream As System.IO.Stream = response.GetResponseStream()
 
                         Try
 
-                            Dim bytesProcessed As New Integer()
-                            Dim bytesRead As New Integer()
-                            bytesRead = 0
+                            Dim bytesProcessed As Integer
+                            Dim bytesRead As Integer = 0
 
                             Do
 
@@ -262,19 +256,19 @@ Public Class WebDavProvider
                     End Using
 
                 Else
-                    Using responseStream As System.IO.Stream = azureResponse.GetResponseStream(), bodyStream As New System.IO.MemoryStream()
+                    Using responseStream As System.IO.Stream = response.GetResponseStream(), bodyStream As New System.IO.MemoryStream()
                         responseStream.CopyTo(bodyStream)
                         responseData = bodyStream.ToArray()
                     End Using
                 End If
 
-                responseCode = CType(azureResponse.StatusCode, Integer)
+                responseCode = CType(response.StatusCode, Integer)
 
                 Return True
 
             Finally
                 ' The response is closed in this Finally even after Return True.
-                azureResponse.Close()
+                response.Close()
             End Try
 
         Catch ex As System.Exception
