@@ -1,9 +1,9 @@
 Imports System.Timers
 
 Public MustInherit Class TCPBaseParent
-    Protected Const TickTime = 16
+    Protected Const BlockHeaderLength = 16
     Protected pSettings As TCPSettings = Nothing
-    Protected pReceiveBufferTimes As Hashtable = New Hashtable
+    Protected pClients As Hashtable = New Hashtable
     Public pActiveReceivers As Threading.Semaphore = Nothing
     Public pActivityTimer As Object = New Object
     Public pLastServerIODate As DateTime = Nothing
@@ -102,12 +102,12 @@ Public MustInherit Class TCPBaseParent
         key = name & System.Text.Encoding.UTF8.GetString(separator) & id.ToString()
         client = Nothing
         bNew = False
-        SyncLock pReceiveBufferTimes
-            If pReceiveBufferTimes.Contains(key) Then
-                client = CType(pReceiveBufferTimes(key), TCPClientParentData)
+        SyncLock pClients
+            If pClients.Contains(key) Then
+                client = CType(pClients(key), TCPClientParentData)
             Else
                 client = CreateClient(New TCPEndPoint(name, id), TCPClientState.Idle, TCPClientFlags.None)
-                pReceiveBufferTimes.Add(key, client)
+                pClients.Add(key, client)
                 client.Touch()
                 bNew = True
             End If
@@ -122,10 +122,10 @@ Public MustInherit Class TCPBaseParent
     End Function
 
     Public Function PackBlock(ByVal position As Long, ByVal length As Long, ByVal data() As Byte, ByVal dataOffset As Long, ByRef packet() As Byte) As Boolean
-        ReDim packet(TickTime + CInt(length) - 1)
+        ReDim packet(BlockHeaderLength + CInt(length) - 1)
         Common.Utility.WriteNumber(packet, 0, 8, position)
         Common.Utility.WriteNumber(packet, 8, 8, length)
-        Array.Copy(data, dataOffset, packet, 16L, length)
+        Array.Copy(data, dataOffset, packet, BlockHeaderLength, length)
         Return True
     End Function
 
@@ -139,9 +139,9 @@ Public MustInherit Class TCPBaseParent
             While index < packet.Length
                 position = Common.Utility.ReadNumber(packet, index, 8)
                 length = Common.Utility.ReadNumber(packet, index + 8, 8)
-                Array.Copy(packet, CLng(index + TickTime), data, position, length)
+                Array.Copy(packet, CLng(index + BlockHeaderLength), data, position, length)
                 Array.Copy(pSettings.FilledMap, 0L, map, position, length)
-                index = index + TickTime + CInt(length)
+                index = index + BlockHeaderLength + CInt(length)
             End While
         Catch ex As Exception
             pSettings.ErrorLog.LogError(ex)
@@ -154,35 +154,35 @@ Public MustInherit Class TCPBaseParent
         Dim expired As New List(Of String)
         Dim client As TCPClientParentData
         Dim expiredClient As TCPClientParentData
-        SyncLock pReceiveBufferTimes
-            For Each key As String In pReceiveBufferTimes.Keys
-                client = CType(pReceiveBufferTimes(key), TCPClientParentData)
+        SyncLock pClients
+            For Each key As String In pClients.Keys
+                client = CType(pClients(key), TCPClientParentData)
                 If client.GetPendingCount() = 0 AndAlso client.LastAccess.AddMilliseconds(pSettings.ClientTimeout) < DateTime.Now Then
                     expired.Add(key)
                 End If
             Next
             For Each expiredKey As String In expired
-                expiredClient = CType(pReceiveBufferTimes(expiredKey), TCPClientParentData)
+                expiredClient = CType(pClients(expiredKey), TCPClientParentData)
                 expiredClient.Cleanup(Me)
-                pReceiveBufferTimes.Remove(expiredKey)
+                pClients.Remove(expiredKey)
             Next
         End SyncLock
     End Sub
 
     Public Overridable Sub Reset()
-        SyncLock pReceiveBufferTimes
-            For Each client As TCPClientParentData In pReceiveBufferTimes.Values
+        SyncLock pClients
+            For Each client As TCPClientParentData In pClients.Values
                 client.Reset()
             Next
         End SyncLock
     End Sub
 
     Public Overridable Sub Clear()
-        SyncLock pReceiveBufferTimes
-            For Each client As TCPClientParentData In pReceiveBufferTimes.Values
+        SyncLock pClients
+            For Each client As TCPClientParentData In pClients.Values
                 client.Clear()
             Next
-            pReceiveBufferTimes.Clear()
+            pClients.Clear()
         End SyncLock
     End Sub
 End Class

@@ -71,7 +71,7 @@ Public Class XClientComms
     ''' <summary>
     ''' Closes socket safely
     ''' </summary>
-    Public Sub z_SolutionCheckError()
+    Public Sub CloseSocket()
         ' A Nothing socket also throws here, and the Catch below absorbs that too.
         Try
             baseSocket.Close()

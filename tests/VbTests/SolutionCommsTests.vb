@@ -261,7 +261,7 @@ Public Class XClientCommsTests
                     Assert.Equal(allowDelays, socket.SendBufferSize > XClientComms.MAX_WORKER_BUFFER)
                     Assert.Equal(XClientComms.MAX_WORKER_BUFFER, comms.receiveBuffer.Length)
 
-                    comms.z_SolutionCheckError()
+                    comms.CloseSocket()
                     Assert.Throws(Of ObjectDisposedException)(Function() socket.Available)
                     Assert.Null(comms.zAutoResetAsync)
                 End Using
@@ -273,7 +273,7 @@ Public Class XClientCommsTests
                 Dim socket = listener.AcceptSocket
                 Dim comms As New XClientComms(socket, Nothing)
                 socket.Close()
-                comms.z_SolutionCheckError()
+                comms.CloseSocket()
                 Assert.Null(comms.zAutoResetAsync)
             End Using
         Finally
