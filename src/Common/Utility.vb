@@ -191,7 +191,6 @@ Public Class Utility
         Dim output As New MemoryStream
         Dim buffer(65535) As Byte
         Dim bytesRead As Integer = 0
-        Dim result As Byte()
 
         Do
             bytesRead = decompressor.Read(buffer, 0, buffer.Length)
@@ -204,9 +203,7 @@ Public Class Utility
         input.Close()
         output.Close()
 
-        result = output.ToArray
-
-        Return result
+        Return output.ToArray
     End Function
 
     Public Shared Function DecryptRijndael(ByVal encrypted As Byte(), ByVal password As String) As Byte()
@@ -227,7 +224,6 @@ Public Class Utility
         Dim input As New MemoryStream(encrypted)
         Dim decryptStream As New CryptoStream(input, cipher.CreateDecryptor, CryptoStreamMode.Read)
         Dim output As New MemoryStream
-        Dim result As Byte()
 
         buffer = New Byte(65535) {}
         Do
@@ -241,9 +237,7 @@ Public Class Utility
         input.Close()
         output.Close()
 
-        result = output.ToArray
-
-        Return result
+        Return output.ToArray
     End Function
 
     Public Shared Function DecryptDes(ByVal encrypted As Byte(), ByVal password As String) As Byte()
@@ -265,7 +259,6 @@ Public Class Utility
         Dim input As New MemoryStream(encrypted)
         decryptStream = New CryptoStream(input, cipher.CreateDecryptor, CryptoStreamMode.Read)
         Dim output As New MemoryStream
-        Dim result As Byte()
 
         buffer = New Byte(65535) {}
         Do
@@ -279,9 +272,7 @@ Public Class Utility
         input.Close()
         output.Close()
 
-        result = output.ToArray
-
-        Return result
+        Return output.ToArray
     End Function
 
     Public Shared Function ComputeMd5(ByVal data As Byte()) As Byte()
