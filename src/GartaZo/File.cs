@@ -250,7 +250,7 @@ namespace GartaZo
         {
             if (String.IsNullOrEmpty(newFileName))
             {
-                throw new BrasavexException(101, "The new file name cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new file name cannot be blank.");
             }
 
             // The new image is placed in this file's folder. Example: "/pics/a.jpg" with "b.jpg"
@@ -282,12 +282,12 @@ namespace GartaZo
         {
             if (String.IsNullOrEmpty(newFileName))
             {
-                throw new BrasavexException(101, "The new file name cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new file name cannot be blank.");
             }
 
             if (newDestinationFolder == null)
             {
-                throw new BrasavexException(101, "The new destination folder can not be empty.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new destination folder can not be empty.");
             }
 
             // A slash is always inserted between the folder path and the name, so a folder path
@@ -340,12 +340,12 @@ namespace GartaZo
         {
             if (String.IsNullOrEmpty(newFileName))
             {
-                throw new BrasavexException(101, "The new file name cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new file name cannot be blank.");
             }
 
             if (newDestinationFolder == null)
             {
-                throw new BrasavexException(101, "The new destination folder can not be empty.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new destination folder can not be empty.");
             }
 
             string newDestinationPath = newDestinationFolder.Path + "/" + newFileName;
@@ -399,12 +399,12 @@ namespace GartaZo
             //New file name cannot be emtpy
             if (String.IsNullOrEmpty(newFileName))
             {
-                throw new BrasavexException(101, "The new file name cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new file name cannot be blank.");
             }
 
             if (newDestinationFolder == null)
             {
-                throw new BrasavexException(101, "The new destination folder can not be empty.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new destination folder can not be empty.");
             }
 
             string newDestinationPath = newDestinationFolder.Path + "/" + newFileName;
@@ -478,12 +478,12 @@ namespace GartaZo
             //New file name cannot be emtpy
             if (String.IsNullOrEmpty(newFileName))
             {
-                throw new BrasavexException(101, "The new file name cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new file name cannot be blank.");
             }
 
             if (newDestinationFolder == null)
             {
-                throw new BrasavexException(101, "The new destination folder can not be empty.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The new destination folder can not be empty.");
             }
 
             string newDestinationPath = newDestinationFolder.Path + "/" +  newFileName;

@@ -538,7 +538,7 @@ namespace GartaZo
         {
             if (string.IsNullOrEmpty(username))
             {
-                throw new BrasavexException(101, "The username cannot be blank.");
+                throw new BrasavexException((int) ResponseCode.InvalidParameter, "The username cannot be blank.");
             }
             StringBuilder sb = new StringBuilder();
             sb.Append("//" + this.AccountLogin.AppName + "/" + username + "/");

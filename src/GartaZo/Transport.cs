@@ -137,15 +137,15 @@ namespace GartaZo
                 responseCode = Int32.Parse(responseCodeNode.InnerText);
 
                 // handle session expires....
-                if (responseCode != 80006)
+                if (responseCode != (int) ResponseCode.SessionNotFound)
                     break;
                 else
                     accountLogin.Login();  // login again w/ saved login credentials
             }
 
-            // Zero is success. Any other code, except 80006, which is retried after logging in
-            // again, is raised with the service's ErrorMessage text.
-            if (responseCode != 0)
+            // OK is success. Any other code, except SessionNotFound, which is retried after logging
+            // in again, is raised with the service's ErrorMessage text.
+            if (responseCode != (int) ResponseCode.OK)
             {
 
                 XmlNode errorMessage = rootNode.SelectSingleNode("ErrorMessage");
