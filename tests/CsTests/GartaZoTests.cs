@@ -9,7 +9,7 @@ using Xunit;
 using File = GartaZo.File;
 
 /// <summary>
-/// Each job of the SDK through Session as a caller uses it, against the stand-in service.
+/// Each public call of the SDK through Session as a caller uses it, against the stand-in service.
 /// </summary>
 [Collection("StandIn")]
 public class GartaZoTests
