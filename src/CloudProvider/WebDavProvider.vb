@@ -10,7 +10,7 @@ Public Class WebDavProvider
     Private proxy As WebProxy
 #End Region
 
-#Region "sealed class Methods"
+#Region "Methods"
     Public Sub New(ByVal connection As SolutionComms.ConnectionSettings, ByVal requestProxy As WebProxy)
         connectionSettings = connection
         proxy = requestProxy
