@@ -136,8 +136,9 @@ class Store
     {
         Port = port;
         UploadPort = uploadPort;
-        // A sideload of one of this stand-in's own links goes through it, as the SDK's download does.
-        fetcher = new(new HttpClientHandler { Proxy = new WebProxy("http://127.0.0.1:" + port) });
+        // A sideload of one of this stand-in's own links goes through it, as the SDK's download does;
+        // a loopback URL is fetched from the server that it names.
+        fetcher = new(new HttpClientHandler { Proxy = new WebProxy("http://127.0.0.1:" + port, true) });
         commands = new()
         {
             ["Authentication/Login.ashx"] = Login,

@@ -221,6 +221,22 @@ public class GartaZoTests
         Assert.All(folder.Files, f => Assert.Equal(data.Length, f.SizeBytes));
 
         AssertCode(ResponseCode.SideloadError, () => session.SideloadUrl("http://127.0.0.1:" + standIn.Port + "/missing", top + "/x.txt", null));
+
+        // A URL that another server on loopback serves is fetched from that server.
+        string feed = "http://127.0.0.1:" + StandIn.FreePort() + "/";
+        using (var listener = new HttpListener())
+        {
+            listener.Prefixes.Add(feed);
+            listener.Start();
+            listener.BeginGetContext(result =>
+            {
+                HttpListenerResponse response = listener.EndGetContext(result).Response;
+                response.OutputStream.Write(data, 0, 100);
+                response.Close();
+            }, null);
+            session.SideloadUrl(feed + "prices.csv", top + "/prices.csv", null);
+        }
+        Assert.Equal(100, Open(session, top).Files.Single(f => f.Path.EndsWith("/prices.csv")).SizeBytes);
     }
 
     [Fact]

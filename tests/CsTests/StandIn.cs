@@ -68,7 +68,7 @@ public sealed class StandIn : IDisposable
         }
     }
 
-    static int FreePort()
+    public static int FreePort()
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();
